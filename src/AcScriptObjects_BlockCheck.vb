@@ -31,7 +31,7 @@ Imports Autodesk.AutoCAD.Runtime
 '##########################################################################################
 'Funktionsklasse	
 <System.Serializable()> Public Class AcScriptObjects_BlockCheck
-    Inherits CBox_BASE.CBoxBase_EntityList
+    Inherits CBoxBase_EntityList
 
     ' Einstellungen Funktion
 

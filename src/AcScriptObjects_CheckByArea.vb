@@ -122,6 +122,8 @@ Public Class AcScriptObjects_CheckByArea
                     If String.IsNullOrWhiteSpace(.ObjectTypeFilter.Replace(";", "").Replace(",", "")) OrElse
                         .ObjectTypeFilter = "*" Then
                         .ObjectTypeFilterOverride = "POLYLINE,LWPOLYLINE,3DPOLYLINE,LINE,ARC,CIRCLE,SPLINE"
+                    Else
+                        .ObjectTypeFilterOverride = ""
                     End If
 
                     Dim bItemsFound As Boolean = False

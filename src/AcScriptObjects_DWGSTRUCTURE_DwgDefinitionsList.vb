@@ -317,6 +317,7 @@ Imports TORTERIO.CBox.CBoxToolsCAD.CBoxTypeConverters
                                 Dim blnEvalDwgDef As Boolean = True
                                 ' For dictionaries, the entry key is the listed name.
                                 sSymbTabRecName = aDBDictEntry.Key
+                                If strIncludeFilterArr.GetUpperBound(0) >= 0 AndAlso Not isStringPartOfList(sSymbTabRecName.ToUpper, strIncludeFilterArr, False) Then Continue For
                                 If strExcludeFilterArr.GetUpperBound(0) < 0 Then
                                     blnEvalDwgDef = True
                                 Else

@@ -203,9 +203,7 @@
     Private pEEDFilterArr() As String
     Private pEEDFilterArrEvaluated As Boolean = False
     ''' <summary>
-    ''' The array is built on first read and then cached for the life of the instance.
-    ''' EEDAppNameFilter must be set before the first object is checked, because later changes are
-    ''' not re-split.
+    ''' The array is built on first read and then cached until EEDAppNameFilter is set again.
     ''' </summary>
     Private ReadOnly Property EEDFilterArr As String()
         Get
@@ -243,6 +241,7 @@
             ' Trim applies to the whole string only. Names split apart later keep any spaces next
             ' to a separator, e.g. "A; B" gives "A" and " B".
             pEEDAppNameFilter = value.Trim
+            pEEDFilterArrEvaluated = False
         End Set
     End Property
 

@@ -137,17 +137,14 @@ Public Class AcScriptObjects_DWGSTRUCTURE_LispSelection : Inherits CBoxBase_Enti
             End If
 
             Dim AcadResBuf As ResultBuffer
-            ' The string is turned into filter pairs before cStatus is tested, so this call also
-            ' runs for an empty filter.
-            AcadResBuf = getSSgetFilter(AcadDoc.Database, pSSGetFilterStr)
 
             If cStatus Then
 
                 Dim TrAct As Transaction = Nothing
                 Try
 
-                    ' If the filter string could not be parsed, use an empty buffer so
-                    ' SelectionFilter is never built from Nothing.
+                    ' A filter string that cannot be parsed throws here and is reported below.
+                    AcadResBuf = getSSgetFilter(AcadDoc.Database, pSSGetFilterStr)
                     If AcadResBuf Is Nothing Then
                         AcadResBuf = New ResultBuffer
                     End If

@@ -209,6 +209,10 @@ Public Class AcScriptObjects_DWGSTRUCTURE_PlankopfCheck
         End If
     End Function
 
+    Overrides Function matchesToList(ByRef TrAct As Transaction, ByRef DBEnt As DBObject) As Boolean
+        Return False
+    End Function
+
     <System.ComponentModel.Browsable(True),
     System.ComponentModel.DisplayName("Blocklayer"),
     System.ComponentModel.Description("Layerfilter for block-insertions / Layer auf dem der Block liegt"),

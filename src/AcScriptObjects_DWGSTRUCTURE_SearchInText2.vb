@@ -353,7 +353,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                     dtStor.Rows.Add(drHandle)
 
                     ' Report element data
-                    Dim blnChanges As Boolean = (dicText.Count > 0 OrElse dicText.Count > 0)
+                    Dim blnChanges As Boolean = (dicText.Values.Sum > 0)
                     ' This shallow copy holds the current property values for the queued
                     ' report element. Later assignments to this instance's properties do not
                     ' change the copy's fields.

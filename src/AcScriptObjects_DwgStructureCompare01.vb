@@ -236,8 +236,6 @@ Inherits CBoxBase
                 NonModalResults.Tables.Add(tblNonModalResults)
                 WriteDoc.AddElement(Me, True, pReportResultType, NonModalResults, Me.ReportHeader, Me.ReportDesc, Me.ReportMaxDetailLines, Nothing, Nothing, Nothing, 100)
                 blnReturn = False 'results in report, so interrupt function and give the user the chance to change the values
-            Else
-                blnReturn = True 'no results, simply programm it's logic...
             End If
         Catch ex As Exception
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then

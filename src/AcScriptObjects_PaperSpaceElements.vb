@@ -226,7 +226,7 @@ Public Class AcScriptObjects_reportOverrides
     ''' <summary>
     ''' White is used until the property is set.
     ''' </summary>
-    Private pScreenshot_BackgroundColor As Drawing.Color = Color.White
+    Private pScreenshot_BackgroundColor As Drawing.Color = System.Drawing.Color.White
     Private pScreenshot_BackgroundColor_Overwrite As Boolean = False
     Private pOverridesResetAfterReportOutput As Boolean = False
 

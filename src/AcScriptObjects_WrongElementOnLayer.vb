@@ -180,13 +180,15 @@ Public Class AcScriptObjects_WrongElementOnLayer
 				pElementTyp = CheckBase.ElementTypes.PolylineOpen Then
 
 				' Closed polylines with inversion and open polylines without inversion need
-				' the same filter: everything except closed polylines.
+				' the same filter: everything except closed polylines (for open ones, of the
+				' polylines only).
 				If (pElementTyp = CheckBase.ElementTypes.PolylineClosed AndAlso
 				 pInvertElementType = True) OrElse
 				 (pElementTyp = CheckBase.ElementTypes.PolylineOpen AndAlso
 				  pInvertElementType = False) Then
 					'open polylines (or closed ones inverted): exclude the closed polylines with the NOT-AND-statement
 
+					If pElementTyp = CheckBase.ElementTypes.PolylineOpen Then mySelectFilter.Add(New TypedValue(0, "*POLYLINE"))
 					mySelectFilter.Add(New TypedValue(-4, "<NOT"))
 					' The NOT wraps type and flag together, so an entity is dropped only when
 					' it is both a *POLYLINE and has the closed bit set.
@@ -202,6 +204,7 @@ Public Class AcScriptObjects_WrongElementOnLayer
 				Else
 					'closed polylines (or open ones inverted): select the closed polylines directly
 					mySelectFilter.Add(New TypedValue(0, "*POLYLINE"))
+					mySelectFilter.Add(New TypedValue(-4, "&"))
 					mySelectFilter.Add(New TypedValue(70, 1)) 'closed
 				End If
 
@@ -209,14 +212,13 @@ Public Class AcScriptObjects_WrongElementOnLayer
 
 
 				If pInvertElementType = True Then
-					'all hatched but not solid hatched
-					'same with NOT-AND, only repeat avoide with XOR here
+					'everything but the solid hatches, with the NOT-AND-statement as for the polylines
 
 					mySelectFilter.Add(New TypedValue(-4, "<NOT"))
-					mySelectFilter.Add(New TypedValue(-4, "<XOR"))
+					mySelectFilter.Add(New TypedValue(-4, "<AND"))
 					mySelectFilter.Add(New TypedValue(0, "HATCH"))
 					mySelectFilter.Add(New TypedValue(2, "SOLID,_SOLID")) 'seems #SOLID selects all hatches, because they are solid, independant to this flag
-					mySelectFilter.Add(New TypedValue(-4, "XOR>"))
+					mySelectFilter.Add(New TypedValue(-4, "AND>"))
 					mySelectFilter.Add(New TypedValue(-4, "NOT>"))
 
 
@@ -239,7 +241,7 @@ Public Class AcScriptObjects_WrongElementOnLayer
 
 			' ";" and "," are both accepted as separators; each piece becomes its own layer
 			' term. For example, "A;B,C" gives three terms.
-			Dim myLayerFilters() As String = LayerFilter.Replace(";", ",").Split(",")
+			Dim myLayerFilters() As String = If(LayerFilter = "", "*", LayerFilter).Replace(";", ",").Split(",")
 
 			' Inverted, the entity must be on none of the listed layers, so every "~layer"
 			' term has to hold (AND). Not inverted, being on any one listed layer is enough

@@ -221,6 +221,7 @@ Public Class AcScriptObjects_LayernamesNotMatching
                     For Each myLayerName As String In myCBoxEntsList
                         Dim myAddDataRow As DataRow = myGridData.NewRow()
                         myAddDataRow.Item("Layername") = myLayerName
+                        myHandleNameAct = Hex(myLayersTable(myLayerName).Handle.Value)
                         myAddDataRow.Item("Handle") = myHandleNameAct
                         myAddDataRow.Item("Lnk_Handle") = myHandleNameLinkedAct
                         myGridData.Rows.Add(myAddDataRow)

@@ -103,7 +103,7 @@ Public Class CheckBase
 
             Dim ent As Entity = ta.GetObject(entId, OpenMode.ForRead)
             If ent IsNot Nothing AndAlso TypeOf ent Is BlockReference Then
-                If CType(ent, BlockReference).BlockName.ToLower = blkName.ToLower Then elements.Add(ent)
+                If CType(ent, BlockReference).Name.ToLower = blkName.ToLower Then elements.Add(ent)
             End If
 
         Next
@@ -324,7 +324,8 @@ Public Class CheckBase
         ' Vorschau über TORTERIOAcBlockPreview, wegen des Wechsels zwischen Modelspace und Layout, da hier sonst die Bildakzentuierung nicht funktioniert
         Dim addedents As New List(Of Entity)
         For Each ObjId As ObjectId In ObjIDs
-            addedents.Add(Tract.GetObject(ObjId, OpenMode.ForRead))
+            Dim ent As Entity = TryCast(Tract.GetObject(ObjId, OpenMode.ForRead), Entity)
+            If ent IsNot Nothing Then addedents.Add(ent)
         Next
 
         Dim dict As Dictionary(Of Entity, System.Drawing.Bitmap)

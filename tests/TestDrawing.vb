@@ -38,8 +38,10 @@ Friend Module TestDrawing
         CBoxBase.RecordActivation(check.TORTERIORegAppName, check.TORTERIORegAppID)
     End Sub
 
-    ''' <summary>Empties the report buffer and the message list; the tests run in English.</summary>
+    ''' <summary>Empties the report buffer, the message list and the recorded activations; the tests run in English.</summary>
     Sub Reset()
+        Dim activations = GetType(CBoxBase).GetField("pActivations", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        CType(activations.GetValue(Nothing), HashSet(Of String)).Clear()
         CBoxBase.LanguageCodeShort = "EN"
         CBoxBase.ClearReportElements()
         TORTERIOMessaging.Messages.Clear()
