@@ -1003,7 +1003,7 @@ Public MustInherit Class CBoxBase_EntityList
             End If
 
             ' Groups beyond the limit, or without a returned shot, leave the cell as DBNull.
-            If processScreenshot AndAlso tScreenshotList.ContainsKey(tFirstItem.ObjectID) Then
+            If processScreenshot AndAlso tScreenshotList IsNot Nothing AndAlso tScreenshotList.ContainsKey(tFirstItem.ObjectID) Then
                 Dim tScreenShot As System.Drawing.Bitmap = tScreenshotList(tFirstItem.ObjectID)
                 ' Contrast and brightness are applied per bitmap after capture. At 100/100 the
                 ' captured bitmap itself is stored.

@@ -23,8 +23,6 @@ Namespace Global.TORTERIO
                 End Function
 
                 Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
-                    Dim Conv As TypeConverter = If(context?.PropertyDescriptor?.Converter, TypeDescriptor.GetConverter(GetType(String)))
-                    Dim Text As String = If(value Is Nothing, "", Conv.ConvertToString(context, value))
                     Dim Title As String = If(context?.PropertyDescriptor?.DisplayName, "")
 
                     Using frm As New Form, tb As New TextBox, pnl As New FlowLayoutPanel, btnOK As New Button, btnCancel As New Button
@@ -39,7 +37,7 @@ Namespace Global.TORTERIO
                         tb.WordWrap = False
                         tb.ScrollBars = ScrollBars.Both
                         tb.Dock = DockStyle.Fill
-                        tb.Text = ToEditText(Text)
+                        tb.Text = ToEditText(context, value)
                         btnOK.Text = "OK"
                         btnOK.DialogResult = DialogResult.OK
                         btnCancel.Text = If(CBox.CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE"), "Abbrechen", "Cancel")
@@ -57,18 +55,23 @@ Namespace Global.TORTERIO
                         If provider IsNot Nothing Then EdSvc = TryCast(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService)
                         Dim Result As DialogResult = If(EdSvc IsNot Nothing, EdSvc.ShowDialog(frm), frm.ShowDialog())
                         If Result <> DialogResult.OK Then Return value
-                        Return Conv.ConvertFromString(context, FromEditText(tb.Text))
+                        Return FromEditText(context, tb.Text)
                     End Using
                 End Function
 
-                ''' <summary>Text shown in the edit box for the property's text.</summary>
-                Protected Overridable Function ToEditText(Text As String) As String
-                    Return Text
+                ''' <summary>The property's converter (the String converter without a property).</summary>
+                Private Shared Function ConverterOf(context As ITypeDescriptorContext) As TypeConverter
+                    Return If(context?.PropertyDescriptor?.Converter, TypeDescriptor.GetConverter(GetType(String)))
                 End Function
 
-                ''' <summary>Property text made from the edit box's text.</summary>
-                Protected Overridable Function FromEditText(Text As String) As String
-                    Return Text
+                ''' <summary>Text shown in the edit box for the property's value.</summary>
+                Friend Overridable Function ToEditText(context As ITypeDescriptorContext, value As Object) As String
+                    Return If(value Is Nothing, "", ConverterOf(context).ConvertToString(context, value))
+                End Function
+
+                ''' <summary>The edit box's text as a value of the property's type (e.g. Double).</summary>
+                Friend Overridable Function FromEditText(context As ITypeDescriptorContext, Text As String) As Object
+                    Return ConverterOf(context).ConvertFromString(context, Text)
                 End Function
 
             End Class
@@ -77,13 +80,13 @@ Namespace Global.TORTERIO
             Public Class FTextEditor_Separator1
                 Inherits FTextEditor
 
-                Protected Overrides Function ToEditText(Text As String) As String
-                    Return String.Join(vbCrLf, Text.Split(";"c).Select(Function(s) s.Trim))
+                Friend Overrides Function ToEditText(context As ITypeDescriptorContext, value As Object) As String
+                    Return String.Join(vbCrLf, MyBase.ToEditText(context, value).Split(";"c).Select(Function(s) s.Trim))
                 End Function
 
-                Protected Overrides Function FromEditText(Text As String) As String
+                Friend Overrides Function FromEditText(context As ITypeDescriptorContext, Text As String) As Object
                     Dim Lines = Text.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.None).Select(Function(s) s.Trim).Where(Function(s) s <> "")
-                    Return String.Join(";", Lines)
+                    Return MyBase.FromEditText(context, String.Join(";", Lines))
                 End Function
 
             End Class

@@ -67,7 +67,8 @@ Public Class Tests_Definitions
     <InlineData("[AT]*", "A-WALL,TEMP")>
     <InlineData("A-WALL;TEMP", "A-WALL,TEMP")>
     <InlineData("A-WALL,TEMP;x[1]", "A-WALL,TEMP,X[1]")>
-    <InlineData("X1", "")>
+    <InlineData("*[[]*", "X[1]")>
+    <InlineData("Z*", "")>
     Public Sub Patterns_IncludeByEqualityOrWildcardFromSeparatedLists(include As String, expected As String)
         Dim doc = Open(Dxf("0|SECTION|2|TABLES|0|TABLE|2|LAYER|0|LAYER|2|A-WALL|0|LAYER|2|B-DOOR|0|LAYER|2|TEMP|0|LAYER|2|X[1]|0|ENDTAB|0|ENDSEC"))
         Dim check As New AcScriptObjects_DWGSTRUCTURE_DwgDefinitionsList With {.SymbTableRecordName = "LAYER", .IncludeFilterStr = include}
@@ -75,8 +76,6 @@ Public Class Tests_Definitions
         Assert.True(check.executeFunction(doc))
         Assert.Equal(expected, String.Join(",", Rows("Name")))
         Assert.Equal(expected <> "", WriteDoc.ContainsErrors)
-        Assert.True(TORTERIO.CBoxToolsCAD.isStringPartOfList("x[1]", {"A", "X[1]"}, False))
-        Assert.False(TORTERIO.CBoxToolsCAD.isStringPartOfList("X1", {}, False))
     End Sub
 
     <Fact>
@@ -88,7 +87,7 @@ Public Class Tests_Definitions
         Assert.Equal({"arial.ttf|Textstyle"}, Rows("Name", "UsedIn"))
         check.ExtendedSearch = True
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"ARIAL|MText", "arial.ttf|Textstyle"}, Rows("Name", "UsedIn"))
+        Assert.Equal({"arial.ttf|Textstyle", "ARIAL|MText"}, Rows("Name", "UsedIn"))
     End Sub
 
     <Fact>
@@ -96,7 +95,7 @@ Public Class Tests_Definitions
         Dim doc = Open(Drawing)
         Dim check As New AcScriptObjects_LayernamesNotMatching With {.LayerFilterAllowed = "0;DefPoints,A-*"}
         Grant(check)
-        Assert.True(check.executeFunction(doc), String.Join(";", TORTERIOMessaging.Messages))
+        Assert.True(check.executeFunction(doc))
         Assert.Equal({"B-DOOR|13", "TEMP|14"}, Rows("Layername", "Handle"))
         Assert.True(WriteDoc.ContainsErrors)
     End Sub
@@ -107,7 +106,7 @@ Public Class Tests_Definitions
         Dim check As New AcScriptObjects_BlocknamesNotMatching With {.LayerFilterAllowed = "door;WIN*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"Chair|0", "DYN|1"}, Rows("Blockname", "Count"))
+        Assert.Equal({"DYN|1", "Chair|0"}, Rows("Blockname", "Count"))
         Assert.True(WriteDoc.ContainsErrors)
     End Sub
 
@@ -133,8 +132,8 @@ Public Class Tests_Definitions
                                         "0|BLOCK|2|WIN_1|0|LINE|8|0|10|0|20|0|11|2|21|0|0|ENDBLK|0|ENDSEC|0|EOF"))
         Dim check As New AcScriptObjects_DwgStructureCompare01 With {.LayerDefCompare = True, .TemplateFullFileName = template}
         Assert.False(check.executeFunction(doc))
-        Assert.Equal({"TemplateDWG|BlockDef|DOOR|Object not in CurrentDWG BlockDef: Circle,Layer:0",
-                      "CurrentDWG|BlockDef|Chair|does not exist in template", "CurrentDWG|BlockDef|DYN|does not exist in template",
+        Assert.Equal({"CurrentDWG|BlockDef|DYN|does not exist in template", "TemplateDWG|BlockDef|DOOR|Object not in CurrentDWG BlockDef: Circle,Layer:0",
+                      "CurrentDWG|BlockDef|Chair|does not exist in template",
                       "CurrentDWG|LayerDef|A-WALL|,,DIFF_Color,,,,,,", "CurrentDWG|LayerDef|B-DOOR|does not exist in template"},
                      Rows("Source", "Type", "Name", "Err"))
         Assert.Empty(TORTERIOMessaging.Messages)

@@ -18,9 +18,7 @@ Public Class Tests_EntityList
     Private Shared Function Run(check As CBoxBase_EntityList, doc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
         TestDrawing.Reset()
         Grant(check)
-        Dim ok = check.executeFunction(doc)
-        For Each m In TORTERIOMessaging.Messages : Console.WriteLine("MSG " & check.GetType.Name & ": " & m) : Next
-        Return ok
+        Return check.executeFunction(doc)
     End Function
 
     ''' <summary>Asserts that the last run found nothing and wrote no table.</summary>
@@ -48,7 +46,8 @@ Public Class Tests_EntityList
                            "0|LINE|5|14|8|A|10|0|20|0|11|5|21|0",
                            "0|CIRCLE|5|15|8|A|10|0|20|0|40|10", "0|CIRCLE|5|16|8|A|10|0|20|0|40|20",
                            "0|HATCH|5|17|8|A|10|0|20|0|30|0|2|SOLID|70|1|71|0|91|1|92|2|72|0|73|1|93|4|10|0|20|0|10|3|20|0|10|3|20|3|10|0|20|3|97|0|75|0|76|1|98|0"))
-        Dim check As New AcScriptObjects_CheckByArea With {.ReportGroupBy = "Object"}
+        ' Inside 3..1000: the 2 x 2 square, the bulged circle of area pi, the circle of radius 10.
+        Dim check As New AcScriptObjects_CheckByArea With {.ReportGroupBy = "Object", .AreaMIN = 3}
         Assert.True(Run(check, doc))
         Assert.Equal({"CIRCLE|1|15", "LWPOLYLINE|2|10"}, Rows("Objecttype", "Count", "Handle"))
         check.AreaFilterInsideMinMax = False
@@ -105,6 +104,10 @@ Public Class Tests_EntityList
         Dim check As New AcScriptObjects_3DInsideBlockdefs With {.ReportGroupBy = "Object"}
         Assert.True(Run(check, doc))
         Assert.Equal({"BLOCKDEF RAISED|1"}, Rows("Objecttype", "Count"))
+        ' Mistake: screenshots asked for, but a block definition has no picture on screen.
+        check.ReportScreenshot = True
+        Assert.True(Run(check, doc))
+        Assert.Equal({"BLOCKDEF RAISED|1|"}, Rows("Objecttype", "Count", "Screenshot"))
         ' Mistake: no block definitions at all; model space itself is not a block to report.
         Assert.True(Run(check, Open(Dxf("0|CIRCLE|8|0|10|0|20|0|30|7|40|1"))))
         AssertNothingFound()

@@ -698,6 +698,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Records.Select(Function(r) r.ObjectId).ToList.GetEnumerator
         End Function
 
+        ''' <summary>The id of the record of that name (any case); eKeyNotFound when there is none.</summary>
+        Default Public ReadOnly Property Item(key As String) As ObjectId
+            Get
+                Dim r = Find(key)
+                If r Is Nothing Then Throw New ArgumentException("eKeyNotFound: " & key)
+                Return r.ObjectId
+            End Get
+        End Property
+
         Friend Function Find(name As String) As SymbolTableRecord
             Return Records.FirstOrDefault(Function(r) Not r.Erased AndAlso String.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase))
         End Function

@@ -107,7 +107,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                             End Select
                             Fill(r, rec)
                             r.Name = First(rec, 2, "") : r.Owner = table
-                            table.Records.Add(r)
+                            table.Records.Add(r) : all.Add(r)
                         End If
                     Case "BLOCKS"
                         If rec.Type = "BLOCK" Then
