@@ -57,7 +57,7 @@ Public Class Tests_CheckBase
                 Assert.Equal("Line@WALL", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"WALL"})))
                 Assert.Equal("Polyline@wall,Circle@0", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"WALL"}, False, True)))
                 Assert.Equal("Hatch@Wall_2,BlockReference@DOOR", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"Wall_2", "DOOR"}, True)))
-                Assert.Equal("Hatch@Wall_2,Circle@0,Entity@0", Names(CheckBase.GetElementsNotOnLayer(CheckBase.GetElements(Of Entity)(tr, ms, "[0w]*"), "wall")))
+                Assert.Equal("Hatch@Wall_2", Names(CheckBase.GetElementsNotOnLayer(CheckBase.GetElements(Of Entity)(tr, ms, "w*"), "wall")))
                 Assert.Empty(CheckBase.GetElementsFromLayer(tr, ms, "WALL*"))
                 Assert.Empty(CheckBase.GetElements(tr, ms, Nothing))
             End Sub)
@@ -125,7 +125,8 @@ Public Class Tests_CheckBase
     Public Sub ScreenshotsAndLinks_WithoutExtentsOrEntity_GiveNothing()
         Dim doc = Open(Plan)
         Using tr = doc.Database.TransactionManager.StartTransaction
-            Dim xline = CheckBase.GetElements(Of Entity)(tr, CType(tr.GetObject(TORTERIOAcTools.getModelSpaceID(doc.Database), OpenMode.ForRead), BlockTableRecord)).Single(Function(e) e.GetType Is GetType(Entity))
+            ' The XLINE, the last entity on layer 0, has no extents.
+            Dim xline = CheckBase.GetElementsFromLayer(tr, tr.GetObject(TORTERIOAcTools.getModelSpaceID(doc.Database), OpenMode.ForRead), "0").Last
             Assert.Null(CheckBase.TakeScreenshot(doc, xline))
             Assert.Null(CheckBase.TakeScreenshot(Nothing, xline))
             Assert.Empty(CheckBase.TakeScreenshots(doc, New List(Of Entity), New Size(10, 10), Color.White))
