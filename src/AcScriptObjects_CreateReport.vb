@@ -267,7 +267,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcConn
     ''' </summary>
     Private pTemplateFilename As String = "..\CBox_Tutorial_Vorlage.docx"
     <Browsable(True), _
-      DefaultValue("..\OENorm_Vorlage.docx"), _
+      DefaultValue("..\CBox_Tutorial_Vorlage.docx"), _
       DisplayName("Template filename"), _
       Description("Name of template, this file has all predefined header and footer and is used to create the report." & vbCrLf & "Vorlagendateiname für Bericht, diese Vorlage wird kopiert und nachfolgend ausgefüllt."), _
      Category("Function-Details"), _

@@ -171,4 +171,16 @@ Public Class Tests_Report
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CreateReport_TemplateChoiceSurvivesTheHostsSaveAndLoad()
+        Dim other As String = Path.Combine(My.Application.Info.DirectoryPath, "..", "OENorm_Vorlage.docx")
+        File.Copy(Path.Combine(My.Application.Info.DirectoryPath, "..", "CBox_Tutorial_Vorlage.docx"), other, True)
+        Dim check As New AcScriptObjects_CreateReport With {.TemplateFileName = "..\OENorm_Vorlage.docx"}
+        Dim serializer As New Xml.Serialization.XmlSerializer(GetType(AcScriptObjects_CreateReport))
+        Dim saved As New StringWriter
+        serializer.Serialize(saved, check)
+        Dim loaded = CType(serializer.Deserialize(New StringReader(saved.ToString)), AcScriptObjects_CreateReport)
+        Assert.Equal("..\OENorm_Vorlage.docx", loaded.TemplateFileName)
+    End Sub
+
 End Class
