@@ -30,16 +30,22 @@ Public MustInherit Class CBoxBase
 
 #Region "Module description for the host"
 
+    ' These describe the check to the host; they are no settings, so the property grid hides them.
+
     ''' <summary>Name of the check in the user's language.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public MustOverride ReadOnly Property AcScriptItemName As String
 
     ''' <summary>"GroupName: " and a short text, in the user's language.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public MustOverride ReadOnly Property AcScriptItemDescription As String
 
     ''' <summary>Group of the check in the host's tree.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public MustOverride ReadOnly Property AcScriptItemGroupName As String
 
     ''' <summary>False makes the host skip loading the check.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property AcScriptItemEnabled As Boolean
         Get
             Return True
@@ -47,6 +53,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>Name shown in the host's tree; defaults to AcScriptItemName.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property AcScriptItemName_DISPLAY As String
         Get
             Return AcScriptItemName
@@ -59,6 +66,7 @@ Public MustInherit Class CBoxBase
     End Function
 
     ''' <summary>Date the check was introduced ("yyyy-MM-dd"); "" when not given.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property DateFunctionIntroduction As String
         Get
             Return ""
@@ -66,6 +74,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>Date of the check's last update ("yyyy-MM-dd"); "" when not given.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property DateFunctionLastUpdate As String
         Get
             Return ""
@@ -73,6 +82,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>Licence application name of the check.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property TORTERIORegAppName As String
         Get
             Return "CBox_Basic"
@@ -80,6 +90,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>Licence application ID of the check.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property TORTERIORegAppID As String
         Get
             Return "5900"
@@ -87,6 +98,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>";"-separated wildcard patterns of the licensee companies the check is limited to; "" = no limit.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property ModuleLimitedToCompanies As String
         Get
             Return ""
@@ -94,6 +106,7 @@ Public MustInherit Class CBoxBase
     End Property
 
     ''' <summary>True marks a check that is superseded by another one.</summary>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property isOutdated As Boolean
         Get
             Return False
