@@ -91,62 +91,56 @@ Namespace Global.TORTERIO
 
             End Class
 
-            ''' <summary>Shows the file dialog, starting at the current value; returns the chosen file, or the old value when cancelled.</summary>
-            Friend Shared Function SelectFile(dlg As FileDialog, value As Object) As Object
-                Dim Current As String = If(value Is Nothing, "", value.ToString)
-                If Current <> "" AndAlso Current.IndexOfAny(IO.Path.GetInvalidPathChars) < 0 Then dlg.FileName = Current
-                If dlg.ShowDialog() = DialogResult.OK Then Return dlg.FileName
-                Return value
-            End Function
-
-            ''' <summary>Opens a drawing file (*.dwg).</summary>
-            Public Class FileSelectTypeEditor_DWG_OPEN
+            ''' <summary>
+            ''' Modal file dialog editor: the dialog starts at the current value and hands back the chosen
+            ''' file, or the old value when cancelled. The editors below give the dialog and its file type.
+            ''' </summary>
+            Public MustInherit Class FileSelectTypeEditor
                 Inherits UITypeEditor
+
+                Protected MustOverride Function CreateDialog() As FileDialog
 
                 Public Overrides Function GetEditStyle(context As ITypeDescriptorContext) As UITypeEditorEditStyle
                     Return UITypeEditorEditStyle.Modal
                 End Function
 
                 Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
-                    Using dlg As New OpenFileDialog
-                        dlg.Filter = "DWG (*.dwg)|*.dwg|*.*|*.*"
-                        Return SelectFile(dlg, value)
+                    Using dlg As FileDialog = CreateDialog()
+                        Dim Current As String = If(value Is Nothing, "", value.ToString)
+                        If Current <> "" AndAlso Current.IndexOfAny(IO.Path.GetInvalidPathChars) < 0 Then dlg.FileName = Current
+                        If dlg.ShowDialog() = DialogResult.OK Then Return dlg.FileName
+                        Return value
                     End Using
+                End Function
+
+            End Class
+
+            ''' <summary>Opens a drawing file (*.dwg).</summary>
+            Public Class FileSelectTypeEditor_DWG_OPEN
+                Inherits FileSelectTypeEditor
+
+                Protected Overrides Function CreateDialog() As FileDialog
+                    Return New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg|*.*|*.*"}
                 End Function
 
             End Class
 
             ''' <summary>Opens a Word document (*.docx), e.g. a report template.</summary>
             Public Class FileSelectTypeEditor_DOCX_OPEN
-                Inherits UITypeEditor
+                Inherits FileSelectTypeEditor
 
-                Public Overrides Function GetEditStyle(context As ITypeDescriptorContext) As UITypeEditorEditStyle
-                    Return UITypeEditorEditStyle.Modal
-                End Function
-
-                Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
-                    Using dlg As New OpenFileDialog
-                        dlg.Filter = "Word (*.docx)|*.docx|*.*|*.*"
-                        Return SelectFile(dlg, value)
-                    End Using
+                Protected Overrides Function CreateDialog() As FileDialog
+                    Return New OpenFileDialog With {.Filter = "Word (*.docx)|*.docx|*.*|*.*"}
                 End Function
 
             End Class
 
             ''' <summary>Names a Word document (*.docx) to be written, e.g. the report.</summary>
             Public Class FileSelectTypeEditor_DOCX_CREATE
-                Inherits UITypeEditor
+                Inherits FileSelectTypeEditor
 
-                Public Overrides Function GetEditStyle(context As ITypeDescriptorContext) As UITypeEditorEditStyle
-                    Return UITypeEditorEditStyle.Modal
-                End Function
-
-                Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
-                    Using dlg As New SaveFileDialog
-                        dlg.Filter = "Word (*.docx)|*.docx"
-                        dlg.DefaultExt = "docx"
-                        Return SelectFile(dlg, value)
-                    End Using
+                Protected Overrides Function CreateDialog() As FileDialog
+                    Return New SaveFileDialog With {.Filter = "Word (*.docx)|*.docx", .DefaultExt = "docx"}
                 End Function
 
             End Class
