@@ -7,8 +7,8 @@ Imports TORTERIO.TORTERIOTools
 Public Class Tests_Definitions
 
     ''' <summary>Layers 0, Defpoints, A-WALL (red), B-DOOR, TEMP; text styles txt.shx and arial.ttf;
-    ''' blocks DOOR (2 inserts), WIN_1 (1), Chair (0) and the dynamic DYN (1 insert, 1 through its
-    ''' anonymous copy *U1); a layout "Plan A"; an MText with an Arial font code.</summary>
+    ''' blocks DOOR (2 inserts), WIN_1 (1, holding a DYN insert), Chair (0) and the dynamic DYN (1 insert
+    ''' and 1 in WIN_1, 1 through its anonymous copy *U1); a layout "Plan A"; an MText with an Arial font code.</summary>
     Private Shared ReadOnly Drawing As String = Dxf(
         "0|SECTION|2|TABLES|0|TABLE|2|LAYER", "0|LAYER|5|10|2|0|62|7", "0|LAYER|5|11|2|Defpoints|62|7",
         "0|LAYER|5|12|2|A-WALL|62|1", "0|LAYER|5|13|2|B-DOOR|62|3", "0|LAYER|5|14|2|TEMP|62|2", "0|ENDTAB",
@@ -17,7 +17,7 @@ Public Class Tests_Definitions
         "0|TABLE|2|BLOCK_RECORD", "0|BLOCK_RECORD|5|35|102|{ACAD_XDICTIONARY|360|90|102|}|2|DYN",
         "0|BLOCK_RECORD|5|36|2|*U1|1001|AcDbBlockRepBTag|1070|1|1005|35", "0|ENDTAB|0|ENDSEC",
         "0|SECTION|2|BLOCKS", "0|BLOCK|2|DOOR|0|LINE|8|0|10|0|20|0|11|1|21|0|0|ENDBLK",
-        "0|BLOCK|2|WIN_1|0|LINE|8|0|10|0|20|0|11|2|21|0|0|ENDBLK", "0|BLOCK|2|Chair|0|CIRCLE|8|0|10|0|20|0|40|1|0|ENDBLK",
+        "0|BLOCK|2|WIN_1|0|LINE|8|0|10|0|20|0|11|2|21|0|0|INSERT|8|0|2|DYN|10|1|20|1|0|ENDBLK", "0|BLOCK|2|Chair|0|CIRCLE|8|0|10|0|20|0|40|1|0|ENDBLK",
         "0|BLOCK|2|DYN|0|LINE|8|0|10|0|20|0|11|3|21|0|0|ENDBLK", "0|BLOCK|2|*U1|70|1|0|LINE|8|0|10|0|20|0|11|4|21|0|0|ENDBLK", "0|ENDSEC",
         "0|SECTION|2|ENTITIES", "0|INSERT|8|B-DOOR|2|DOOR|10|0|20|0", "0|INSERT|8|B-DOOR|2|DOOR|10|5|20|0",
         "0|INSERT|8|0|2|WIN_1|10|0|20|5", "0|INSERT|8|0|2|DYN|10|0|20|9", "0|INSERT|8|0|2|*U1|10|5|20|9",
@@ -106,7 +106,7 @@ Public Class Tests_Definitions
         Dim check As New AcScriptObjects_BlocknamesNotMatching With {.LayerFilterAllowed = "door;WIN*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"DYN|1", "Chair|0"}, Rows("Blockname", "Count"))
+        Assert.Equal({"DYN|3", "Chair|0"}, Rows("Blockname", "Count"))
         Assert.True(WriteDoc.ContainsErrors)
     End Sub
 
@@ -116,7 +116,7 @@ Public Class Tests_Definitions
         Dim check As New AcScriptObjects_DynamicBlockExistence
         Grant(check)
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"DYN|2"}, Rows("Blockname", "Count"))
+        Assert.Equal({"DYN|4"}, Rows("Blockname", "Count"))
         check.LayerFilterAllowed = "D*"
         Assert.True(check.executeFunction(doc))
         Assert.Empty(Rows("Blockname"))
@@ -133,6 +133,7 @@ Public Class Tests_Definitions
         Dim check As New AcScriptObjects_DwgStructureCompare01 With {.LayerDefCompare = True, .TemplateFullFileName = template}
         Assert.False(check.executeFunction(doc))
         Assert.Equal({"CurrentDWG|BlockDef|DYN|does not exist in template", "TemplateDWG|BlockDef|DOOR|Object not in CurrentDWG BlockDef: Circle,Layer:0",
+                      "CurrentDWG|BlockDef|WIN_1|Object not in TemplateDWG BlockDef: BlockReference,Layer:0",
                       "CurrentDWG|BlockDef|Chair|does not exist in template",
                       "CurrentDWG|LayerDef|A-WALL|,,DIFF_Color,,,,,,", "CurrentDWG|LayerDef|B-DOOR|does not exist in template"},
                      Rows("Source", "Type", "Name", "Err"))

@@ -117,7 +117,8 @@ Public Class Tests_EntityList
     Public Sub BlockWithoutAttributes_ListsInsertsWithoutAttributes()
         Dim doc = Open(WithBlocks(Block("TAG", "0|ATTDEF|8|0|10|0|20|0|40|1|1||3|Tag?|2|NR|70|0") & "|" & Block("BOX", "0|LINE|8|0|10|0|20|0|11|1|21|1"),
                                   Dxf("0|INSERT|5|40|8|0|66|1|2|TAG|10|0|20|0", "0|ATTRIB|5|44|8|0|10|0|20|0|40|1|1|7|2|NR|70|0", "0|SEQEND|8|0",
-                                      "0|INSERT|5|41|8|0|2|BOX|10|5|20|0", "0|INSERT|5|42|8|0|2|BOX|10|9|20|0", "0|INSERT|5|43|8|0|2|TAG|10|0|20|9")))
+                                      "0|INSERT|5|41|8|0|2|BOX|10|5|20|0", "0|INSERT|5|42|8|0|2|BOX|10|9|20|0", "0|INSERT|5|43|8|0|2|TAG|10|0|20|9",
+                                      "0|INSERT|5|45|8|0|100|AcDbMInsertBlock|2|BOX|10|20|20|0|70|2|71|2|44|1|45|1")))
         Dim check As New AcScriptObjects_DWGSTRUCTURE_Block_wo_Attributes With {.ReportGroupBy = "Object"}
         Assert.True(Run(check, doc))
         Assert.Equal({"INSERT: BOX|2|41", "INSERT: TAG|1|43"}, Rows("Objecttype", "Count", "Handle"))

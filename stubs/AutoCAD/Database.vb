@@ -1007,17 +1007,22 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return New ObjectIdCollection(AnonymousCopies.Select(Function(r) r.ObjectId))
         End Function
 
-        ''' <summary>References of this block: directOnly True those placed in model or paper space,
-        ''' False also those nested in other block definitions.</summary>
+        ''' <summary>References of this block wherever they stand; directOnly False adds, up the nesting,
+        ''' the references of the block definitions that hold one.</summary>
         Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
-            Dim ids As New List(Of ObjectId)
-            For Each r As BlockTableRecord In Db.Blocks.Records
-                If r.Erased OrElse (directOnly AndAlso Not r.IsLayout) Then Continue For
-                For Each e In r.Entities
-                    Dim br = TryCast(e, BlockReference)
-                    If br IsNot Nothing AndAlso br.Btr Is Me Then ids.Add(br.ObjectId)
+            Dim ids As New List(Of ObjectId), seen As New HashSet(Of BlockTableRecord) From {Me}, todo As New Queue(Of BlockTableRecord)(seen)
+            While todo.Count > 0
+                Dim target = todo.Dequeue
+                For Each r As BlockTableRecord In Db.Blocks.Records
+                    If r.Erased Then Continue For
+                    For Each e In r.Entities
+                        Dim br = TryCast(e, BlockReference)
+                        If br Is Nothing OrElse br.Btr IsNot target Then Continue For
+                        ids.Add(br.ObjectId)
+                        If Not directOnly AndAlso Not r.IsLayout AndAlso seen.Add(r) Then todo.Enqueue(r)
+                    Next
                 Next
-            Next
+            End While
             Return New ObjectIdCollection(ids)
         End Function
 

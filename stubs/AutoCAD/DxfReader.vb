@@ -235,7 +235,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Case "MTEXT" : e = New MText
                 Case "ATTDEF" : e = New AttributeDefinition
                 Case "ATTRIB" : e = New AttributeReference
-                Case "INSERT" : e = New BlockReference
+                Case "INSERT"
+                    Dim grid = rec.Groups.Any(Function(p) p.Code = 100 AndAlso p.Value.Trim = "AcDbMInsertBlock" OrElse (p.Code = 70 OrElse p.Code = 71) AndAlso DBObject.Num(p.Value) > 1)
+                    e = If(grid, New MInsertBlock, New BlockReference)
                 Case "ACAD_TABLE" : e = New Table
                 Case "HATCH" : e = New Hatch
                 Case "POINT" : e = New DBPoint

@@ -779,6 +779,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
+    ''' <summary>MINSERT: an INSERT with the AcDbMInsertBlock subclass, a grid of columns (70) and rows (71).</summary>
+    Public Class MInsertBlock
+        Inherits BlockReference
+    End Class
+
     Public Class AttributeCollection
         Implements IEnumerable
         Private ReadOnly ids As List(Of ObjectId)
