@@ -53,4 +53,23 @@ Friend Module TestDrawing
         Return If(data.Tables.Count > 0, data.Tables(0), Nothing)
     End Function
 
+    ''' <summary>The rows of the last report table, the given columns joined by "|".</summary>
+    Function Rows(ParamArray columns As String()) As String()
+        Dim table = LastTable()
+        If table Is Nothing Then Return {}
+        Return table.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", columns.Select(Function(c) r(c).ToString))).ToArray()
+    End Function
+
+    ''' <summary>Runs the check with the console captured; returns what it wrote to the command line.</summary>
+    Function RunQuiet(check As CBoxBase, doc As Document, ByRef result As Boolean) As String
+        Dim saved = Console.Out, text As New StringWriter
+        Console.SetOut(text)
+        Try
+            result = check.executeFunction(doc)
+        Finally
+            Console.SetOut(saved)
+        End Try
+        Return text.ToString
+    End Function
+
 End Module

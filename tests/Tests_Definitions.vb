@@ -26,22 +26,6 @@ Public Class Tests_Definitions
         Dxf("0|ENDSEC", "0|SECTION|2|OBJECTS|0|DICTIONARY|5|C|3|ACAD_GROUP|350|D", "0|DICTIONARY|5|D|3|DOORS|350|E|0|GROUP|5|E",
             "0|DICTIONARY|5|90|3|ACAD_ENHANCEDBLOCK|360|91|0|ACAD_EVALUATION_GRAPH|5|91|0|ENDSEC")
 
-    Private Shared Function Rows(ParamArray columns As String()) As String()
-        Return LastTable().Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", columns.Select(Function(c) r(c).ToString))).ToArray()
-    End Function
-
-    ''' <summary>Runs the check with the console captured; returns what it wrote to the command line.</summary>
-    Private Shared Function RunQuiet(check As CBoxBase, doc As Autodesk.AutoCAD.ApplicationServices.Document, ByRef result As Boolean) As String
-        Dim saved = Console.Out, text As New StringWriter
-        Console.SetOut(text)
-        Try
-            result = check.executeFunction(doc)
-        Finally
-            Console.SetOut(saved)
-        End Try
-        Return text.ToString
-    End Function
-
     <Theory>
     <InlineData("LAYER", "A*", "", "A-WALL")>
     <InlineData("layer", "", "B*", "A-WALL,TEMP")>

@@ -7,13 +7,6 @@ Imports TORTERIO.TORTERIOTools
 ''' </summary>
 Public Class Tests_EntityList
 
-    ''' <summary>The rows of the last report table, the given columns joined by "|".</summary>
-    Private Shared Function Rows(ParamArray columns As String()) As String()
-        Dim table = LastTable()
-        If table Is Nothing Then Return {}
-        Return table.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", columns.Select(Function(c) r(c).ToString))).ToArray()
-    End Function
-
     ''' <summary>Runs the check behind the licence and returns its result.</summary>
     Private Shared Function Run(check As CBoxBase_EntityList, doc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
         TestDrawing.Reset()

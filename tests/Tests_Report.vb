@@ -46,14 +46,7 @@ Public Class Tests_Report
     Private Shared Function Report(doc As Document, ByRef ok As Boolean, Optional fileName As String = Nothing, Optional ignoreIfNoError As Boolean = False) As String
         Dim check As New AcScriptObjects_CreateReport With {.IgnoreIfNoError = ignoreIfNoError}
         If fileName IsNot Nothing Then check.ReportFileName = fileName
-        Dim out = Console.Out, sw As New StringWriter
-        Console.SetOut(sw)
-        Try
-            ok = check.executeFunction(doc)
-        Finally
-            Console.SetOut(out)
-        End Try
-        Return sw.ToString
+        Return RunQuiet(check, doc, ok)
     End Function
 
     Private Shared Function Folder(doc As Document) As String

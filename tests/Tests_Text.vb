@@ -10,10 +10,6 @@ Public Class Tests_Text
                                                   "0|INSERT|5|A3|8|0|66|1|2|TAG|10|0|20|10", "0|ATTRIB|8|0|10|0|20|10|40|1|1|valve|2|DESC", "0|SEQEND",
                                                   "0|TEXT|8|0|10|0|20|15|40|1|1|pump", "0|TEXT|8|0|67|1|410|Layout1|10|0|20|0|40|1|1|valve")
 
-    Private Shared Function Rows(Optional columns As String = "Type,Count") As String()
-        Return LastTable().Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", columns.Split(","c).Select(Function(c) r(c).ToString))).ToArray()
-    End Function
-
     Private Shared Function Insert(handle As String, layer As String, block As String, x As Double, y As Double, ParamArray atts As String()) As String
         Dim rec As String = "0|INSERT|5|" & handle & "|8|" & layer & If(atts.Length > 0, "|66|1", "") & "|2|" & block & "|10|" & x & "|20|" & y
         For k = 0 To atts.Length - 1 Step 2
@@ -36,7 +32,7 @@ Public Class Tests_Text
         Dim check As New AcScriptObjects_DWGSTRUCTURE_SearchInText2 With {.SearchText = "*VALVE*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"Text|1", "MText|1", "Attribute|1"}, Rows())
+        Assert.Equal({"Text|1", "MText|1", "Attribute|1"}, Rows("Type", "Count"))
         Dim element = WriteDoc.Elements.Single()
         Assert.True(element.HasResults)
         Assert.Equal("A1", element.ScreenshotText)
@@ -62,7 +58,7 @@ Public Class Tests_Text
     Public Sub SearchInText_CountsModelTextsContainingTheTerm()
         Dim doc = Open(Texts)
         Assert.True(New AcScriptObjects_DWGSTRUCTURE_SearchInText With {.SearchText = "valve"}.executeFunction(doc))
-        Assert.Equal({"Text|1", "MText|1"}, Rows())
+        Assert.Equal({"Text|1", "MText|1"}, Rows("Type", "Count"))
         Dim element = WriteDoc.Elements.Single()
         Assert.True(element.HasResults)
         Assert.Equal("A1", element.ScreenshotText)
@@ -70,7 +66,7 @@ Public Class Tests_Text
 
         Reset()
         Assert.True(New AcScriptObjects_DWGSTRUCTURE_SearchInText With {.SearchText = "XYZ"}.executeFunction(doc))
-        Assert.Equal({"Text|0", "MText|0"}, Rows())
+        Assert.Equal({"Text|0", "MText|0"}, Rows("Type", "Count"))
         Assert.False(WriteDoc.ContainsErrors)
     End Sub
 
@@ -95,7 +91,7 @@ Public Class Tests_Text
         Grant(check)
         Assert.True(check.executeFunction(doc))
         Assert.Equal({"Door|A|5.5000" & vbCrLf & "0.0000|B2", "Wall too thin|B|10.0000" & vbCrLf & "20.0000|B1", "Stair|MARKER|1.0000" & vbCrLf & "2.0000|B3"},
-                     Rows("Description,Classification,Coords,Handle"))
+                     Rows("Description", "Classification", "Coords", "Handle"))
         Assert.All(LastTable().Rows.Cast(Of DataRow), Sub(r)
                                                            Assert.IsType(Of System.Drawing.Bitmap)(r("Screenshot"))
                                                            Assert.EndsWith("#CBOXLINK_" & Convert.ToInt64(CStr(r("Handle")), 16), CStr(r("Lnk_Handle")))
@@ -119,14 +115,14 @@ Public Class Tests_Text
                          Pline("C1", "RP", 1), Pline("C2", "RP", 1), Pline("C3", "RP", 1), Pline("C4", "RP", 0), Pline("C5", "0", 1))
         Dim doc = Open(Blocks)
         Assert.True(New AcScriptObjects_BlockCheck With {.BlockLayer = "RB", .BlockName = "Room", .PolyLayer = "RP"}.executeFunction(doc))
-        Assert.Equal({"Block|RB|3", "Polyline|RP|3", "Polyline not closed|RP|1"}, Rows("Type,Layer,Count"))
+        Assert.Equal({"Block|RB|3", "Polyline|RP|3", "Polyline not closed|RP|1"}, Rows("Type", "Layer", "Count"))
         Assert.True(WriteDoc.ContainsErrors)
 
         doc = Open(Dxf(Blocks.Replace("70" & vbLf & "0", "70" & vbLf & "1"), HatchOf("D1", "RP", "SOLID"), HatchOf("D2", "RP", "ANSI31"),
                        HatchOf("D3", "RP", "ANSI31"), HatchOf("D4", "RP", "ANSI31"), HatchOf("D5", "RB", "SOLID")))
         Dim check As New AcScriptObjects_BlockCheck With {.BlockLayer = "RB", .PolyLayer = "RP", .ElementTyp = AcScriptObjects_BlockCheck.AreaTypes.Both}
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"Block|RB|4", "Polyline|RP|4", "Polyline not closed|RP|0", "Hatch|RP|4"}, Rows("Type,Layer,Count"))
+        Assert.Equal({"Block|RB|4", "Polyline|RP|4", "Polyline not closed|RP|0", "Hatch|RP|4"}, Rows("Type", "Layer", "Count"))
         Assert.False(WriteDoc.ContainsErrors)
     End Sub
 
@@ -146,13 +142,13 @@ Public Class Tests_Text
                            Insert("B3", "TB", "TB_A1", 0, 0), Insert("B4", "0", "TB_A1", 0, 0)))
         Dim check As New AcScriptObjects_DWGSTRUCTURE_PlankopfCheck With {.BlockLayer = "TB"}
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"TB_A1|Model", "TB_A1|Layout1", "TB_A1|Layout2"}, Rows("Blockname,Layout"))
+        Assert.Equal({"TB_A1|Model", "TB_A1|Layout1", "TB_A1|Layout2"}, Rows("Blockname", "Layout"))
         Assert.False(WriteDoc.ContainsErrors)
 
         doc = Open(Dxf(Insert("B1", "0", "TB_A1", 0, 0)))
         check.BlockName = "TB_A*"
         Assert.True(check.executeFunction(doc))
-        Assert.Equal({"Kein Plankopf gefunden|"}, Rows("Blockname,Layout"))
+        Assert.Equal({"Kein Plankopf gefunden|"}, Rows("Blockname", "Layout"))
         Assert.True(WriteDoc.ContainsErrors)
     End Sub
 
@@ -175,7 +171,7 @@ Public Class Tests_Text
         If expected = "" Then
             Assert.Empty(WriteDoc.Elements)
         Else
-            Assert.Equal(expected, Rows("Count,Handle").Single())
+            Assert.Equal(expected, Rows("Count", "Handle").Single())
         End If
     End Sub
 
