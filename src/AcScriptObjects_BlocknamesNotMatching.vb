@@ -128,10 +128,10 @@ Public Class AcScriptObjects_BlocknamesNotMatching
                 mOK = False
             End If
             If mOK Then
-                ' Entries may be separated by ";" or ",". Entries are not trimmed, so "A; B"
-                ' yields " B", which never matches "B". A doubled or trailing separator yields an
-                ' empty entry, which matches only an empty name.
-                Dim mBlockNamesAllowed As String() = pBlockFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c)
+                ' Entries may be separated by ";" or ",". Each entry is trimmed, so "A; B"
+                ' yields "B". A doubled or trailing separator yields an empty entry, which
+                ' matches only an empty name.
+                Dim mBlockNamesAllowed As String() = pBlockFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c).Select(Function(s) s.Trim).ToArray
                 Dim TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim DBLock As DocumentLock = Nothing
                 Try

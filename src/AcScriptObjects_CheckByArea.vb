@@ -231,6 +231,7 @@ Public Class AcScriptObjects_CheckByArea
             Else
                 MessageAdd2("Error evaluating invalid area data.", ex, MsgTypes.MT_ErrorCritical, False, Nothing)
             End If
+            erg = False
 
         End Try
 

@@ -157,15 +157,15 @@ Imports TORTERIO.CBox.CBoxToolsCAD.CBoxTypeConverters
                 Dim strExcludeFilterArr() As String = New String() {}
                 If pExcludeFilterStr.Trim.Length > 0 Then
                     ' Semicolons and commas are both accepted as separators. For example,
-                    ' "a;b,c" becomes {"A","B","C"}. The result is upper-cased once here, so
+                    ' "a; b,c" becomes {"A","B","C"}. The result is upper-cased once here, so
                     ' it never has to be upper-cased per record.
-                    strExcludeFilterArr = pExcludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(",")
+                    strExcludeFilterArr = pExcludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(",").Select(Function(s) s.Trim).ToArray
                 End If
 
                 'create the include-filter as array from the pIncludeFilterString
                 Dim strIncludeFilterArr() As String = New String() {}
                 If pIncludeFilterStr.Trim.Length > 0 Then
-                    strIncludeFilterArr = pIncludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(",")
+                    strIncludeFilterArr = pIncludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(",").Select(Function(s) s.Trim).ToArray
                 End If
 
                 Dim Tr As Transaction = Nothing

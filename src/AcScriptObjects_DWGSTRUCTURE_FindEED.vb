@@ -182,8 +182,9 @@
         Dim res As Boolean = False
 
         ' Objects with no XData, or with an empty buffer, return False without further tests.
-        If Not DBEnt.XData Is Nothing AndAlso DBEnt.XData.AsArray.Length > 0 Then
-            Dim rbList As Autodesk.AutoCAD.DatabaseServices.TypedValue() = DBEnt.XData.AsArray
+        Dim rbXData As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = DBEnt.XData
+        If Not rbXData Is Nothing AndAlso rbXData.AsArray.Length > 0 Then
+            Dim rbList As Autodesk.AutoCAD.DatabaseServices.TypedValue() = rbXData.AsArray
             For Each rbItem In rbList
                 ' In XData, group code 1001 holds the registered application name that opens each
                 ' application's block of values. Only these entries are tested, never the data
@@ -196,6 +197,7 @@
                 End If
             Next
         End If
+        If rbXData IsNot Nothing Then rbXData.Dispose()
 
         Return res
     End Function
@@ -210,9 +212,9 @@
             If pEEDFilterArrEvaluated = False Then
                 ' An empty or blank filter falls back to "*", the same as the default.
                 If String.IsNullOrWhiteSpace(pEEDAppNameFilter) Then pEEDAppNameFilter = "*"
-                ' Commas and semicolons both act as separators. Example: "APP1,APP2;X*" gives
-                ' three entries: APP1, APP2 and X*.
-                pEEDFilterArr = Split(pEEDAppNameFilter.Replace(",", ";"), ";") 'create new list with sign ';' separated list
+                ' Commas and semicolons both act as separators. Example: "APP1,APP2; X*" gives
+                ' three trimmed entries: APP1, APP2 and X*.
+                pEEDFilterArr = Split(pEEDAppNameFilter.Replace(",", ";"), ";").Select(Function(s) s.Trim).ToArray 'create new list with sign ';' separated list
                 pEEDFilterArrEvaluated = True
             End If
             Return pEEDFilterArr
@@ -238,8 +240,7 @@
             Return pEEDAppNameFilter
         End Get
         Set(value As String)
-            ' Trim applies to the whole string only. Names split apart later keep any spaces next
-            ' to a separator, e.g. "A; B" gives "A" and " B".
+            ' Names split apart later are trimmed each, e.g. "A; B" gives "A" and "B".
             pEEDAppNameFilter = value.Trim
             pEEDFilterArrEvaluated = False
         End Set

@@ -213,11 +213,11 @@ Imports CBoxToolsCAD.CBoxAcTools
 
             If result Then
                 Dim ExcludeFilterArrU() As String = {}
-                ' Both ";" and "," separate names, so "arial*;txt" becomes {"ARIAL*", "TXT"}. The
+                ' Both ";" and "," separate names, so "arial*; txt" becomes {"ARIAL*", "TXT"}. The
                 ' filter is upper-cased here and every candidate is upper-cased before the check,
                 ' so case never decides a match. An empty filter leaves the array empty.
                 If pExcludeFilterStr.Trim.Length > 0 Then
-                    ExcludeFilterArrU = pExcludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(","c)
+                    ExcludeFilterArrU = pExcludeFilterStr.Trim.ToUpper.Replace(";", ",").Split(","c).Select(Function(s) s.Trim).ToArray
                 End If
 
                 Dim tr As Transaction = Nothing
@@ -285,8 +285,9 @@ Imports CBoxToolsCAD.CBoxAcTools
                                     If Not ThisObjId.IsValid OrElse ThisObjId.IsErased Then Continue For
                                     Dim ThisMLead As MLeader = tr.GetObject(ThisObjId, OpenMode.ForRead)
                                     Dim mtextDBObj As MText = ThisMLead.MText
-                                    ' MText is checked for Nothing before its contents are read.
-                                    If Not mtextDBObj Is Nothing Then getFontFromMTEXT2(mtextDBObj.Contents, "MLeader", ExcludeFilterArrU, myTextInfoList)
+                                    ' MText is checked for Nothing before its contents are read; the
+                                    ' copy the leader hands out is disposed after.
+                                    If Not mtextDBObj Is Nothing Then getFontFromMTEXT2(mtextDBObj.Contents, "MLeader", ExcludeFilterArrU, myTextInfoList) : mtextDBObj.Dispose()
                                 Next
                             End If
                         End If
@@ -342,7 +343,11 @@ Imports CBoxToolsCAD.CBoxAcTools
                                                             ' Single-line attributes are skipped. The block name
                                                             ' is part of the used-in value, so one font used in
                                                             ' two blocks gives two rows.
-                                                            If attRef.IsMTextAttribute Then getFontFromMTEXT2(attRef.MTextAttribute.Contents, "BLOCK '" & lay.Name & "'", ExcludeFilterArrU, myTextInfoList)
+                                                            If attRef.IsMTextAttribute Then
+                                                                Using attMText As MText = attRef.MTextAttribute
+                                                                    getFontFromMTEXT2(attMText.Contents, "BLOCK '" & lay.Name & "'", ExcludeFilterArrU, myTextInfoList)
+                                                                End Using
+                                                            End If
                                                         Next
                                                     End If
                                                 Next

@@ -143,10 +143,11 @@ Public Class AcScriptObjects_DWGSTRUCTURE_LispSelection : Inherits CBoxBase_Enti
                 Dim TrAct As Transaction = Nothing
                 Try
 
-                    ' A filter string that cannot be parsed throws here and is reported below.
+                    ' A filter string that cannot be parsed, or gives no filter pairs, throws
+                    ' here and is reported below, so SelectAll never runs without a restriction.
                     AcadResBuf = getSSgetFilter(AcadDoc.Database, pSSGetFilterStr)
-                    If AcadResBuf Is Nothing Then
-                        AcadResBuf = New ResultBuffer
+                    If AcadResBuf Is Nothing OrElse AcadResBuf.AsArray.Length = 0 Then
+                        Throw New Exception("Syntax error in LISP-FilterString")
                     End If
 
                     Dim AcadSS_Filter As New SelectionFilter(AcadResBuf.AsArray)
@@ -213,6 +214,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_LispSelection : Inherits CBoxBase_Enti
                         TrAct.Dispose()
                         TrAct = Nothing
                     End If
+                    If AcadResBuf IsNot Nothing Then AcadResBuf.Dispose()
                 End Try
             End If
 

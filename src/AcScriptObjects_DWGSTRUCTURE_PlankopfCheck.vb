@@ -230,7 +230,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_PlankopfCheck
     System.ComponentModel.DisplayName("Blockname"),
     System.ComponentModel.Description("Name of the block to compare" & vbCrLf & "Blockname des zu Vergleichenden Blocks"),
     System.ComponentModel.Category("Function-Details: Filter Selection"),
-    System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FileSelectTypeEditor_DWG_OPEN), GetType(System.Drawing.Design.UITypeEditor))>
+    System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FTextEditor), GetType(System.Drawing.Design.UITypeEditor))>
     Public Property BlockName As String
         Get
             Return pBlockName

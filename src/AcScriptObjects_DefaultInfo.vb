@@ -181,6 +181,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcConn
             Else
                 MessageAdd2("Error occured in " & AcScriptItemName, ex, MsgTypes.fatal, False, Nothing)
             End If
+            success = False
         End Try
 
         Return success

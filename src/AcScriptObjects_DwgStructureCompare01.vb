@@ -401,7 +401,7 @@ Inherits CBoxBase
     End Function
     Private Function compareLinetypes_getLinetypes(ByRef DB As Database, ByRef TrAct As Transaction) As Dictionary(Of String, LinetypeTableRecord)
         Dim dctReturn As New Dictionary(Of String, LinetypeTableRecord)
-        Dim TextstylesIgnoredToUpper As String = ";" + pTextstylesToIgnore.ToUpper.Replace(",", ",").Trim + ";"
+        Dim TextstylesIgnoredToUpper As String = ";" + pLinetypesToIgnore.ToUpper.Replace(",", ",").Trim + ";"
         Dim AcTb As LinetypeTable = TrAct.GetObject(DB.LinetypeTableId, OpenMode.ForRead)
         For Each TabRecId As ObjectId In AcTb
             If TabRecId.IsValid AndAlso Not TabRecId.IsErased Then

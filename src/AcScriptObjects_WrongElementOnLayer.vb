@@ -240,8 +240,8 @@ Public Class AcScriptObjects_WrongElementOnLayer
 
 
 			' ";" and "," are both accepted as separators; each piece becomes its own layer
-			' term. For example, "A;B,C" gives three terms.
-			Dim myLayerFilters() As String = If(LayerFilter = "", "*", LayerFilter).Replace(";", ",").Split(",")
+			' term, trimmed. For example, "A; B,C" gives three terms.
+			Dim myLayerFilters() As String = If(LayerFilter = "", "*", LayerFilter).Replace(";", ",").Split(",").Select(Function(s) s.Trim).ToArray
 
 			' Inverted, the entity must be on none of the listed layers, so every "~layer"
 			' term has to hold (AND). Not inverted, being on any one listed layer is enough

@@ -157,7 +157,7 @@ Public Class AcScriptObjects_LayernamesNotMatching
             End If
             If success Then
                 'convert semicolon separated list to commaseparated list (format for datahandling)
-                Dim myFilterList() As String = pLayerFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c)
+                Dim myFilterList() As String = pLayerFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c).Select(Function(s) s.Trim).ToArray
                 Dim myTrAct As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim myDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Try

@@ -148,7 +148,7 @@ Public MustInherit Class CBoxBase_EntityList
             'AutoCad Default seams to be 100% for both contrast and brigthness - return if no change is needed
             Dim RetBMP As System.Drawing.Bitmap = SourceImg
             ' At 100/100 the same bitmap instance is returned, not a copy. Otherwise a new
-            ' bitmap is drawn and SourceImg is left unchanged.
+            ' bitmap is drawn and SourceImg, which the callers replace with it, is disposed.
             If ContrastPercent <> 100 OrElse BrightnessPercent <> 100 Then
                 'Min-/Max border
                 If ContrastPercent < 10 Then ContrastPercent = 10
@@ -169,6 +169,9 @@ Public MustInherit Class CBoxBase_EntityList
                 Dim contrastAttributes As New System.Drawing.Imaging.ImageAttributes
                 contrastAttributes.SetColorMatrix(contrastMatrix)
                 gr.DrawImage(SourceImg, rect, 0, 0, SourceImg.Width, SourceImg.Height, Drawing.GraphicsUnit.Pixel, contrastAttributes)
+                gr.Dispose()
+                contrastAttributes.Dispose()
+                SourceImg.Dispose()
 
                 If RetGRA IsNot Nothing Then RetBMP = RetGRA
             End If
@@ -809,7 +812,15 @@ Public MustInherit Class CBoxBase_EntityList
                     If tValue.TypeCode = CInt(DxfCode.BlockName) Then HasInsertFilter = True
                     LispRes.Add(tValue)
                 Else
-                    Dim tValue As New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(cdTypeKey), cdTypeVal)
+                    ' An unquoted value is a number as in LISP: Integer without a decimal point, else Double.
+                    Dim tInt As Integer, tNum As Double
+                    Dim tObj As Object = cdTypeVal
+                    If Integer.TryParse(cdTypeVal, tInt) Then
+                        tObj = tInt
+                    ElseIf Double.TryParse(cdTypeVal, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, tNum) Then
+                        tObj = tNum
+                    End If
+                    Dim tValue As New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(cdTypeKey), tObj)
                     If tValue.TypeCode = CInt(DxfCode.BlockName) Then HasInsertFilter = True
                     LispRes.Add(tValue)
                 End If

@@ -161,16 +161,15 @@ Public Class CheckBase
             If ent IsNot Nothing Then
 
                 Dim entType = ent.GetType
-                Dim add = False
+                Dim add = invertType AndAlso types.Count > 0
 
                 For Each tp In types
 
-                    ' With invertType, an entity is kept if it fails to match any single entry.
-                    ' For example, with {Hatch, Polyline} a Hatch is still kept because it is not
-                    ' a Polyline.
-                    If tp.IsAssignableFrom(entType) AndAlso Not invertType OrElse Not tp.IsAssignableFrom(entType) AndAlso invertType Then
+                    ' With invertType, an entity is kept only if it matches none of the entries.
+                    ' For example, with {Hatch, Polyline} neither a Hatch nor a Polyline is kept.
+                    If tp.IsAssignableFrom(entType) Then
 
-                        add = True
+                        add = Not invertType
                         Exit For
 
                     End If
@@ -200,9 +199,9 @@ Public Class CheckBase
 
         ' Step through each layer table record
         If Not String.IsNullOrEmpty(filter) Then
-            ' Parts may be separated by ";" or ",". They are not trimmed, so "A, B" yields the
-            ' pattern " B". Names are not lowercased here.
-            filters = filter.Replace(";", ",").Split(",")
+            ' Parts may be separated by ";" or ",". They are trimmed, so "A, B" yields the
+            ' pattern "B". Names are not lowercased here.
+            filters = filter.Replace(";", ",").Split(",").Select(Function(s) s.Trim).ToArray
         Else
             ' With no filter, every layer matches.
             filters = {"*"}
@@ -284,13 +283,16 @@ Public Class CheckBase
                     ' The view must be set before the capture so the entity is on screen.
                     AcadDoc.Editor.SetCurrentView(vTBL)
 
-                    ' Captures the whole main window, not only the drawing area.
-                    Dim Win = Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.DeviceIndependentLocation
-                    Dim WinSize = Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.DeviceIndependentSize
+                    ' Captures the whole main window, not only the drawing area, in screen pixels
+                    ' (scaled displays included), and scales the capture to ImgSize.
+                    Dim Win = Autodesk.AutoCAD.Windows.WindowExtension.GetLocation(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow)
+                    Dim WinSize = Autodesk.AutoCAD.Windows.WindowExtension.GetSize(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow)
                     Dim bm = New System.Drawing.Bitmap(CType(WinSize.Width, Integer), CType(WinSize.Height, Integer), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
-                    Dim screen = System.Drawing.Graphics.FromImage(bm)
-                    screen.CopyFromScreen(CType(Win.X, Integer), CType(Win.Y, Integer), 0, 0, New System.Drawing.Size(CType(WinSize.Width, Integer), CType(WinSize.Height, Integer)), System.Drawing.CopyPixelOperation.SourceCopy)
-                    retVal = bm
+                    Using screen = System.Drawing.Graphics.FromImage(bm)
+                        screen.CopyFromScreen(CType(Win.X, Integer), CType(Win.Y, Integer), 0, 0, New System.Drawing.Size(CType(WinSize.Width, Integer), CType(WinSize.Height, Integer)), System.Drawing.CopyPixelOperation.SourceCopy)
+                    End Using
+                    retVal = New System.Drawing.Bitmap(bm, ImgSize)
+                    bm.Dispose()
 
                 End If
 

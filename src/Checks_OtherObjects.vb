@@ -153,8 +153,8 @@ Public Class AcScriptObjects_DynamicBlockExistence : Inherits CBoxBase
         ' result is always True at this point; the block runs on every activated call.
         If result Then
             ' Both ';' and ',' separate entries, so 'A*;B*' and 'A*,B*' give the same list.
-            ' The whole string is trimmed and uppercased once, not each entry.
-            Dim arrBlockFilterAllowed() As String = pBlockFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c)
+            ' The whole string is uppercased once, and each entry is trimmed.
+            Dim arrBlockFilterAllowed() As String = pBlockFilterAllowed.Trim.ToUpper.Replace(";", ",").Split(","c).Select(Function(s) s.Trim).ToArray
             Dim TrAct As Transaction = Nothing
             Dim ACADLock As DocumentLock = Nothing
             Try

@@ -56,7 +56,8 @@ Public Class Tests_CheckBase
                 Dim curves As New List(Of Type) From {GetType(Curve)}
                 Assert.Equal("Line@WALL", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"WALL"})))
                 Assert.Equal("Polyline@wall,Circle@0", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"WALL"}, False, True)))
-                Assert.Equal("Hatch@Wall_2,BlockReference@DOOR", Names(CheckBase.GetElements(tr, ms, curves, New List(Of String) From {"Wall_2", "DOOR"}, True)))
+                ' Inverted, an entity of any listed type stays out.
+                Assert.Equal("BlockReference@DOOR", Names(CheckBase.GetElements(tr, ms, New List(Of Type) From {GetType(Curve), GetType(Hatch)}, New List(Of String) From {"Wall_2", "DOOR"}, True)))
                 Assert.Equal("Hatch@Wall_2", Names(CheckBase.GetElementsNotOnLayer(CheckBase.GetElements(Of Entity)(tr, ms, "w*"), "wall")))
                 Assert.Empty(CheckBase.GetElementsFromLayer(tr, ms, "WALL*"))
                 Assert.Empty(CheckBase.GetElements(tr, ms, Nothing))
@@ -86,7 +87,7 @@ Public Class Tests_CheckBase
         Dim db = Open(Plan).Database
         Using tr = db.TransactionManager.StartTransaction
             Assert.Equal({"0", "WALL", "Wall_2", "DOOR"}, CheckBase.LayersToList(tr, db))
-            Assert.Equal({"WALL", "Wall_2", "DOOR"}, CheckBase.LayersToList(tr, db, "W*;D*"))
+            Assert.Equal({"WALL", "Wall_2", "DOOR"}, CheckBase.LayersToList(tr, db, "W*; D*"))
             Assert.Equal({"0", "DOOR"}, CheckBase.LayersToList(tr, db, "DOOR,0"))
             Assert.Empty(CheckBase.LayersToList(tr, db, "door"))
             Assert.Equal({"Sheet A"}, CheckBase.GetLayouts(tr, db).Select(Function(l) l.LayoutName))
@@ -100,8 +101,9 @@ Public Class Tests_CheckBase
         Using tr = doc.Database.TransactionManager.StartTransaction
             Dim ms As BlockTableRecord = tr.GetObject(TORTERIOAcTools.getModelSpaceID(doc.Database), OpenMode.ForRead)
             Dim walls = CheckBase.GetElementsFromLayer(tr, ms, "WALL")
-            ' A screen capture: the CAD program's whole main window.
-            Assert.Equal(New Size(1024, 768), CheckBase.TakeScreenshot(doc, walls(0)).Size)
+            ' A screen capture of the CAD program's whole main window, in the asked or the default size.
+            Assert.Equal(New Size(200, 100), CheckBase.TakeScreenshot(doc, walls(0), New Size(200, 100)).Size)
+            Assert.Equal(New Size(1000, 1000), CheckBase.TakeScreenshot(doc, walls(0)).Size)
             ' Previews: one per entity, keyed by the same instances, of the asked size and background.
             Dim shots = CheckBase.TakeScreenshots(doc, walls, New Size(200, 100), Color.Red)
             Assert.Equal(walls, shots.Keys)

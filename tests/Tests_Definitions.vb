@@ -32,7 +32,7 @@ Public Class Tests_Definitions
     <InlineData("BLOCKS", "", "", "*U1,Chair,DOOR,DYN,WIN_1")>
     <InlineData("REG-APPS", "", "", "MYAPP")>
     <InlineData("TEXTSTYLES", "", "STANDARD", "ARIAL")>
-    <InlineData("LAYOUTS", "Plan*", "", "Plan A")>
+    <InlineData("LAYOUTS", "X; Plan*", "", "Plan A")>
     <InlineData("GROUPS", "", "", "DOORS")>
     Public Sub DwgDefinitionsList_ListsFilteredNamesOfTheChosenTable(table As String, include As String, exclude As String, expected As String)
         Dim doc = Open(Drawing)
@@ -49,7 +49,7 @@ Public Class Tests_Definitions
     <InlineData("a-wall", "A-WALL")>
     <InlineData("?-*", "A-WALL,B-DOOR")>
     <InlineData("[AT]*", "A-WALL,TEMP")>
-    <InlineData("A-WALL;TEMP", "A-WALL,TEMP")>
+    <InlineData("A-WALL; TEMP", "A-WALL,TEMP")>
     <InlineData("A-WALL,TEMP;x[1]", "A-WALL,TEMP,X[1]")>
     <InlineData("*[[]*", "X[1]")>
     <InlineData("Z*", "")>
@@ -65,7 +65,7 @@ Public Class Tests_Definitions
     <Fact>
     Public Sub FontList_ListsStyleFontsAndMTextFontCodes()
         Dim doc = Open(Drawing)
-        Dim check As New AcScriptObjects_DWGSTRUCTURE_FontList With {.ExcludeFilterStr = "TXT*"}
+        Dim check As New AcScriptObjects_DWGSTRUCTURE_FontList With {.ExcludeFilterStr = "SIMPLEX; TXT*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
         Assert.Equal({"arial.ttf|Textstyle"}, Rows("Name", "UsedIn"))
@@ -77,7 +77,7 @@ Public Class Tests_Definitions
     <Fact>
     Public Sub LayernamesNotMatching_ListsOtherLayersWithHandle()
         Dim doc = Open(Drawing)
-        Dim check As New AcScriptObjects_LayernamesNotMatching With {.LayerFilterAllowed = "0;DefPoints,A-*"}
+        Dim check As New AcScriptObjects_LayernamesNotMatching With {.LayerFilterAllowed = "0; DefPoints, A-*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
         Assert.Equal({"B-DOOR|13", "TEMP|14"}, Rows("Layername", "Handle"))
@@ -87,7 +87,7 @@ Public Class Tests_Definitions
     <Fact>
     Public Sub BlocknamesNotMatching_ListsOtherBlocksWithInsertCount()
         Dim doc = Open(Drawing)
-        Dim check As New AcScriptObjects_BlocknamesNotMatching With {.LayerFilterAllowed = "door;WIN*"}
+        Dim check As New AcScriptObjects_BlocknamesNotMatching With {.LayerFilterAllowed = "door; WIN*"}
         Grant(check)
         Assert.True(check.executeFunction(doc))
         Assert.Equal({"DYN|3", "Chair|0"}, Rows("Blockname", "Count"))
@@ -101,7 +101,7 @@ Public Class Tests_Definitions
         Grant(check)
         Assert.True(check.executeFunction(doc))
         Assert.Equal({"DYN|4"}, Rows("Blockname", "Count"))
-        check.LayerFilterAllowed = "D*"
+        check.LayerFilterAllowed = "X; D*"
         Assert.True(check.executeFunction(doc))
         Assert.Empty(Rows("Blockname"))
         Assert.False(WriteDoc.Elements.Last.HasResults)

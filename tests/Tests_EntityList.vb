@@ -129,7 +129,7 @@ Public Class Tests_EntityList
         Assert.True(Run(check, doc))
         Assert.Equal({"2|50"}, Rows("Count", "Handle"))
         ' The same instance with another filter.
-        check.EEDAppNameFilter = "MY*"
+        check.EEDAppNameFilter = "X; MY*"
         Assert.True(Run(check, doc))
         Assert.Equal({"1|50"}, Rows("Count", "Handle"))
         ' Mistake: an empty filter means every application.
@@ -172,6 +172,7 @@ Public Class Tests_EntityList
     <Theory>
     <InlineData("", "No filter defined")>
     <InlineData("(X . ""LINE"")", "Error creating selection set")>
+    <InlineData("0 LINE", "Error creating selection set")>
     Public Sub LispSelection_EmptyOrMalformedFilterIsReported(filter As String, message As String)
         Dim doc = Open(LispDrawing)
         Dim check As New AcScriptObjects_DWGSTRUCTURE_LispSelection With {.SSGetFilterStr = filter}

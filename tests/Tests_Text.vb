@@ -160,7 +160,7 @@ Public Class Tests_Text
     <InlineData(CheckBase.ElementTypes.HatchSolid, False, "HATCH", False, "1|D1")>
     <InlineData(CheckBase.ElementTypes.HatchSolid, True, "HATCH", False, "1|D2")>
     <InlineData(CheckBase.ElementTypes.Polyline, False, "", False, "4|C1")>
-    <InlineData(CheckBase.ElementTypes.Polyline, False, "HATCH;WALL", True, "1|C5")>
+    <InlineData(CheckBase.ElementTypes.Polyline, False, "HATCH; WALL", True, "1|C5")>
     <InlineData(CheckBase.ElementTypes.Hatch, True, "HATCH", False, "")>
     Public Sub WrongElementOnLayer_ListsChosenKindOnChosenLayers(kind As CheckBase.ElementTypes, invertKind As Boolean, layers As String, invertLayer As Boolean, expected As String)
         Dim doc = Open(Dxf(Pline("C1", "WALL", 1), Pline("C2", "WALL", 129), Pline("C3", "WALL", 0), "0|LINE|5|C4|8|WALL|10|0|20|0|11|1|21|0",

@@ -300,4 +300,17 @@ Namespace Autodesk.AutoCAD.Windows
         End Structure
     End Class
 
+    ''' <summary>The main window's place and size in screen pixels (the stand-in's screen is scaled 100 %).</summary>
+    Public Module WindowExtension
+        <System.Runtime.CompilerServices.Extension>
+        Public Function GetLocation(window As Window) As System.Drawing.Point
+            Return New System.Drawing.Point(CInt(window.DeviceIndependentLocation.X), CInt(window.DeviceIndependentLocation.Y))
+        End Function
+
+        <System.Runtime.CompilerServices.Extension>
+        Public Function GetSize(window As Window) As System.Drawing.Size
+            Return New System.Drawing.Size(CInt(window.DeviceIndependentSize.Width), CInt(window.DeviceIndependentSize.Height))
+        End Function
+    End Module
+
 End Namespace

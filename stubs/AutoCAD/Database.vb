@@ -484,10 +484,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public Class ResultBuffer
-        Implements IEnumerable
+        Implements IEnumerable, IDisposable
         Private ReadOnly items As New List(Of TypedValue)
 
         Public Sub New()
+        End Sub
+
+        ''' <summary>Nothing to free: the stand-in holds no native memory.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public Sub Add(value As TypedValue)
@@ -523,6 +527,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>Base of every object in a database. It keeps its DXF groups (without xdata) and its xdata.</summary>
     Public Class DBObject
+        Implements IDisposable
         Friend Db As Database
         Friend HandleValue As Long
         Friend Owner As DBObject
@@ -580,6 +585,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub UpgradeOpen()
             writeEnabled = True
+        End Sub
+
+        ''' <summary>Nothing to free: the stand-in holds no native objects.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         ''' <summary>Extended data of all applications, each starting with (1001, name); Nothing when there is none.</summary>

@@ -85,11 +85,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return e.GS(code)
         End Function
 
-        Private Function ToNum(v As Object) As Double
-            If TypeOf v Is String Then Return DBObject.Num(CStr(v))
-            Return Convert.ToDouble(v, Globalization.CultureInfo.InvariantCulture)
-        End Function
-
         Private Function Compare(op As String, a As Double, b As Double) As Boolean
             Select Case op
                 Case "", "=" : Return Math.Abs(a - b) <= 0.0000000001
@@ -120,7 +115,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim m = WcMatch(actual, If(tv.Value, "").ToString)
                 Return If(op = "!=" OrElse op = "/=" OrElse op = "<>", Not m, m)
             End If
-            Return Compare(op, DBObject.Num(actual), ToNum(tv.Value))
+            ' As in the CAD program, a text value for a number group matches nothing.
+            If TypeOf tv.Value Is String Then Return False
+            Return Compare(op, DBObject.Num(actual), Convert.ToDouble(tv.Value, Globalization.CultureInfo.InvariantCulture))
         End Function
 
         ''' <summary>Wildcard match as wcmatch, ignoring case: * ? # @ . [..] [~..], comma alternatives, leading ~ negation, ` escape.</summary>
