@@ -284,10 +284,11 @@ Imports CBoxToolsCAD.CBoxAcTools
                                 For Each ThisObjId As ObjectId In ObjIds
                                     If Not ThisObjId.IsValid OrElse ThisObjId.IsErased Then Continue For
                                     Dim ThisMLead As MLeader = tr.GetObject(ThisObjId, OpenMode.ForRead)
-                                    Dim mtextDBObj As MText = ThisMLead.MText
-                                    ' MText is checked for Nothing before its contents are read; the
-                                    ' copy the leader hands out is disposed after.
-                                    If Not mtextDBObj Is Nothing Then getFontFromMTEXT2(mtextDBObj.Contents, "MLeader", ExcludeFilterArrU, myTextInfoList) : mtextDBObj.Dispose()
+                                    ' The copy the leader hands out is disposed after reading.
+                                    Using mtextDBObj As MText = ThisMLead.MText
+                                        ' MText is checked for Nothing before its contents are read.
+                                        If Not mtextDBObj Is Nothing Then getFontFromMTEXT2(mtextDBObj.Contents, "MLeader", ExcludeFilterArrU, myTextInfoList)
+                                    End Using
                                 Next
                             End If
                         End If
