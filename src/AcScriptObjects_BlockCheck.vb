@@ -112,13 +112,13 @@ Imports Autodesk.AutoCAD.Runtime
     ''' This check needs no setup, so it always returns True.
     ''' </summary>
     Overrides Function initAssembly(Path As String) As Boolean
-        Dim bREt As Boolean = False
+        Dim bRet As Boolean = False
         Try
-            bREt = True
+            bRet = True
         Catch ex As Exception
 
         End Try
-        Return bREt
+        Return bRet
     End Function
 
     Overrides Function executeFunction(AcadDoc As Document) As Boolean
@@ -155,7 +155,7 @@ Imports Autodesk.AutoCAD.Runtime
                 docLock = AcadDoc.LockDocument
                 ACTransaction = AcadDoc.Database.TransactionManager.StartTransaction()
 
-                Dim ACSSet_PolylineClosed As SelectionSet = Nothing
+                Dim ACSSet_Polyline As SelectionSet = Nothing
                 Dim ACSSet_Hatch As SelectionSet = Nothing
                 Dim ACSSet_Block As SelectionSet = Nothing
 
@@ -194,7 +194,7 @@ Imports Autodesk.AutoCAD.Runtime
 
                 ' The "*POLY*" type pattern selects every type name containing POLY. An entity
                 ' that cannot be cast to Curve is not checked below and stays in the closed count.
-                If bPoly Then ACSSet_PolylineClosed = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, "*POLY*", pPolyLayer, True, False, "")
+                If bPoly Then ACSSet_Polyline = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, "*POLY*", pPolyLayer, True, False, "")
 
                 If bHatch Then ACSSet_Hatch = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, "HATCH", pPolyLayer, True, False, "")
 
@@ -220,12 +220,12 @@ Imports Autodesk.AutoCAD.Runtime
                     End If
                 End If
 
-                If Not ACSSet_PolylineClosed Is Nothing Then
-                    If ACSSet_PolylineClosed.Count > 0 Then
-                        iCount_Polyline = ACSSet_PolylineClosed.Count
+                If Not ACSSet_Polyline Is Nothing Then
+                    If ACSSet_Polyline.Count > 0 Then
+                        iCount_Polyline = ACSSet_Polyline.Count
 
                         'Minus Pl offene Polylinien -> später ausgeben
-                        For Each objId As ObjectId In ACSSet_PolylineClosed.GetObjectIds
+                        For Each objId As ObjectId In ACSSet_Polyline.GetObjectIds
                             ' Invalid or erased ids are skipped. They are neither opened nor
                             ' counted as open, so they stay in the closed count.
                             If objId.IsValid Then
@@ -263,14 +263,14 @@ Imports Autodesk.AutoCAD.Runtime
                 ds.Tables.Add(t1)
                 ' Rows are addressed by these column names, while the captions below are only the
                 ' displayed headers.
-                Dim c_a As DataColumn = t1.Columns.Add("Type", GetType(String))
-                Dim c_b As DataColumn = t1.Columns.Add("Layer", GetType(String))
+                Dim dcType As DataColumn = t1.Columns.Add("Type", GetType(String))
+                Dim dcLayer As DataColumn = t1.Columns.Add("Layer", GetType(String))
                 ' Count is a String column, so the integer counts are stored as text in the table.
-                Dim c_c As DataColumn = t1.Columns.Add("Count", GetType(String))
+                Dim dcCount As DataColumn = t1.Columns.Add("Count", GetType(String))
 
-                c_a.Caption = "Type"
-                c_b.Caption = "Layer"
-                c_c.Caption = "Count"
+                dcType.Caption = "Type"
+                dcLayer.Caption = "Layer"
+                dcCount.Caption = "Count"
 
                 Dim LBL_Poly As String = "Polyline"
                 Dim LBL_PolyOpen As String = "Polyline not closed"
@@ -278,9 +278,9 @@ Imports Autodesk.AutoCAD.Runtime
                 Dim LBL_Block As String = "Block"
 
                 If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    c_a.Caption = "Typ"
-                    c_b.Caption = "Layer"
-                    c_c.Caption = "Anzahl"
+                    dcType.Caption = "Typ"
+                    dcLayer.Caption = "Layer"
+                    dcCount.Caption = "Anzahl"
                     LBL_Poly = "Polylinie"
                     LBL_PolyOpen = "nicht geschl. Polylinie"
                     LBL_Hatch = "Schraffur"

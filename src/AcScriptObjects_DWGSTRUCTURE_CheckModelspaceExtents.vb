@@ -192,19 +192,19 @@
 
             ' GeometricExtents is the axis-aligned bounding box in world coordinates. It can throw
             ' for an entity without extents, and that also ends in False.
-            Dim ref3dPluFix As Autodesk.AutoCAD.DatabaseServices.Extents3d = curEnt.GeometricExtents
+            Dim entExtents As Autodesk.AutoCAD.DatabaseServices.Extents3d = curEnt.GeometricExtents
             Dim myChk As Boolean = False
 
             ' An entity matches when its box crosses any limit, so partly-outside objects count,
             ' not only those wholly outside. Example with the defaults: X from 9000 to 10500
             ' matches because 10500 > 10000. The tests are strict, so a box ending exactly on a
             ' limit does not match. Once myChk is True, the remaining tests are skipped.
-            If myChk = False Then myChk = ref3dPluFix.MinPoint.X < pXMin
-            If myChk = False Then myChk = ref3dPluFix.MinPoint.Y < pYMin
-            If myChk = False Then myChk = ref3dPluFix.MinPoint.Z < pZMin
-            If myChk = False Then myChk = ref3dPluFix.MaxPoint.X > pXMax
-            If myChk = False Then myChk = ref3dPluFix.MaxPoint.Y > pYMax
-            If myChk = False Then myChk = ref3dPluFix.MaxPoint.Z > pZMax
+            If myChk = False Then myChk = entExtents.MinPoint.X < pXMin
+            If myChk = False Then myChk = entExtents.MinPoint.Y < pYMin
+            If myChk = False Then myChk = entExtents.MinPoint.Z < pZMin
+            If myChk = False Then myChk = entExtents.MaxPoint.X > pXMax
+            If myChk = False Then myChk = entExtents.MaxPoint.Y > pYMax
+            If myChk = False Then myChk = entExtents.MaxPoint.Z > pZMax
 
             res = myChk
 

@@ -322,20 +322,20 @@ Imports CBoxToolsCAD.CBoxAcTools
                         ' Only real block definitions are scanned. Proxies, external references,
                         ' overlays and layouts are skipped. A definition counts only when it holds
                         ' at least one multiline ATTDEF.
-                        For Each layId As ObjectId In blockTable
-                            If layId.IsValid AndAlso Not layId.IsErased Then
-                                Dim lay As BlockTableRecord = tr.GetObject(layId, OpenMode.ForRead)
-                                If Not lay.IsAProxy _
-                                        AndAlso Not lay.IsFromExternalReference _
-                                        AndAlso Not lay.IsFromOverlayReference _
-                                        AndAlso Not lay.IsLayout Then
-                                    For Each enId As ObjectId In lay
+                        For Each btrId As ObjectId In blockTable
+                            If btrId.IsValid AndAlso Not btrId.IsErased Then
+                                Dim btr As BlockTableRecord = tr.GetObject(btrId, OpenMode.ForRead)
+                                If Not btr.IsAProxy _
+                                        AndAlso Not btr.IsFromExternalReference _
+                                        AndAlso Not btr.IsFromOverlayReference _
+                                        AndAlso Not btr.IsLayout Then
+                                    For Each enId As ObjectId In btr
                                         ' DxfName is read from the ObjectId, so other entities in
                                         ' the block are never opened.
                                         If enId.IsValid AndAlso Not enId.IsErased AndAlso enId.ObjectClass.DxfName = "ATTDEF" Then
                                             Dim attDef As AttributeDefinition = tr.GetObject(enId, OpenMode.ForRead)
                                             If attDef.IsMTextAttributeDefinition Then
-                                                For Each brc As ObjectId In lay.GetBlockReferenceIds(True, True)
+                                                For Each brc As ObjectId In btr.GetBlockReferenceIds(True, True)
                                                     If brc.IsValid AndAlso Not brc.IsErased Then
                                                         Dim bref As BlockReference = tr.GetObject(brc, OpenMode.ForRead)
                                                         For Each arId As ObjectId In bref.AttributeCollection
@@ -346,7 +346,7 @@ Imports CBoxToolsCAD.CBoxAcTools
                                                             ' two blocks gives two rows.
                                                             If attRef.IsMTextAttribute Then
                                                                 Using attMText As MText = attRef.MTextAttribute
-                                                                    getFontFromMTEXT2(attMText.Contents, "BLOCK '" & lay.Name & "'", ExcludeFilterArrU, myTextInfoList)
+                                                                    getFontFromMTEXT2(attMText.Contents, "BLOCK '" & btr.Name & "'", ExcludeFilterArrU, myTextInfoList)
                                                                 End Using
                                                             End If
                                                         Next

@@ -168,9 +168,9 @@ Public Class AcScriptObjects_DWGSTRUCTURE_ObjectType : Inherits CBoxBase
                 End If
             Next
 
-            ' Any counted type marks the element as found. This flag does not report an error.
-            Dim tmpFoundError As Boolean = (tmpSortDic.Count > 0)
-            WriteDoc.AddElement(Me, tmpFoundError, pReportResultType, DsReport, ReportHeader, ReportDesc, ReportMaxDetailLines)
+            ' Any counted type marks the element as found.
+            Dim tmpFoundAny As Boolean = (tmpSortDic.Count > 0)
+            WriteDoc.AddElement(Me, tmpFoundAny, pReportResultType, DsReport, ReportHeader, ReportDesc, ReportMaxDetailLines)
 
             cStatus = True
 

@@ -132,11 +132,11 @@ Public Class AcScriptObjects_DWGSTRUCTURE_PlankopfCheck
 
                 ' These column names are the keys used when filling rows below. Renaming a column
                 ' means changing every Row4DS(...) access with it.
-                Dim DCID As DataColumn = DTReportMain.Columns.Add("Blockname", GetType(String))
-                Dim DCName As DataColumn = DTReportMain.Columns.Add("Layout", GetType(String))
+                Dim DCBlockname As DataColumn = DTReportMain.Columns.Add("Blockname", GetType(String))
+                Dim DCLayout As DataColumn = DTReportMain.Columns.Add("Layout", GetType(String))
 
-                DCID.Caption = "Blockname"
-                DCName.Caption = "Layout"
+                DCBlockname.Caption = "Blockname"
+                DCLayout.Caption = "Layout"
 
                 'START --- Build Report-Data
 

@@ -122,15 +122,15 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
     ''' Always returns True. No setup is done for this module.
     ''' </summary>
     Public Overrides Function initAssembly(ByVal Path As String) As Boolean
-        Dim StrReturn As Boolean = False
+        Dim blnReturn As Boolean = False
 
         Try
-            StrReturn = True
+            blnReturn = True
         Catch ex As Exception
 
         End Try
 
-        Return StrReturn
+        Return blnReturn
     End Function
 
     ''' <summary>
@@ -265,18 +265,18 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                                         For Each AttributeObjectId As ObjectId In dbB.AttributeCollection
                                             If AttributeObjectId.IsValid = True AndAlso
                                                AttributeObjectId.IsErased = False Then
-                                                Dim AttributeReference As AttributeReference =
+                                                Dim attRef As AttributeReference =
                                                     TryCast(Trans.GetObject(AttributeObjectId, OpenMode.ForRead), AttributeReference)
 
-                                                If AttributeReference IsNot Nothing Then
+                                                If attRef IsNot Nothing Then
                                                     ' AttributeReference derives from DBText, so
                                                     ' TextString is always readable. For a multi-line
                                                     ' attribute the plain MText content below replaces
                                                     ' it.
-                                                    Dim strAttTextUP As String = CType(AttributeReference, DBText).TextString.ToUpper
+                                                    Dim strAttTextUP As String = attRef.TextString.ToUpper
 
-                                                    If AttributeReference.IsMTextAttribute = True Then
-                                                        strAttTextUP = AttributeReference.MTextAttribute.Text.ToUpper
+                                                    If attRef.IsMTextAttribute = True Then
+                                                        strAttTextUP = attRef.MTextAttribute.Text.ToUpper
                                                     End If
 
                                                     If strAttTextUP Like strSearchText Then
@@ -309,12 +309,12 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
 
                     Dim dsStor As New DataSet
                     Dim dtStor As DataTable
-                    Dim dcHandle, dcCount As DataColumn
-                    Dim drHandle As DataRow
+                    Dim dcType, dcCount As DataColumn
+                    Dim drTypeCount As DataRow
 
                     dtStor = New DataTable("")
 
-                    dcHandle = dtStor.Columns.Add("Type", GetType(String))
+                    dcType = dtStor.Columns.Add("Type", GetType(String))
                     ' The column is typed String, so the integer counts are converted to text
                     ' when they are assigned.
                     dcCount = dtStor.Columns.Add("Count", GetType(String))
@@ -322,35 +322,35 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                     dsStor.Tables.Add(dtStor)
 
                     dcCount.Caption = "Count"
-                    dcHandle.Caption = "Type"
+                    dcType.Caption = "Type"
 
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         dcCount.Caption = "Anzahl"
-                        dcHandle.Caption = "Typ"
+                        dcType.Caption = "Typ"
                     End If
 
                     ' Rows are always added in the fixed order Text, MText, Attribute,
                     ' whatever the dictionary order.
-                    drHandle = dtStor.NewRow
+                    drTypeCount = dtStor.NewRow
 
-                    drHandle.Item("Type") = "Text"
-                    drHandle.Item("Count") = dicText("Text")
+                    drTypeCount.Item("Type") = "Text"
+                    drTypeCount.Item("Count") = dicText("Text")
 
-                    dtStor.Rows.Add(drHandle)
+                    dtStor.Rows.Add(drTypeCount)
 
-                    drHandle = dtStor.NewRow
+                    drTypeCount = dtStor.NewRow
 
-                    drHandle.Item("Type") = "MText"
-                    drHandle.Item("Count") = dicText("MText")
+                    drTypeCount.Item("Type") = "MText"
+                    drTypeCount.Item("Count") = dicText("MText")
 
-                    dtStor.Rows.Add(drHandle)
+                    dtStor.Rows.Add(drTypeCount)
 
-                    drHandle = dtStor.NewRow
+                    drTypeCount = dtStor.NewRow
 
-                    drHandle.Item("Type") = "Attribute"
-                    drHandle.Item("Count") = dicText("Attribute")
+                    drTypeCount.Item("Type") = "Attribute"
+                    drTypeCount.Item("Count") = dicText("Attribute")
 
-                    dtStor.Rows.Add(drHandle)
+                    dtStor.Rows.Add(drTypeCount)
 
                     ' Report element data
                     Dim blnChanges As Boolean = (dicText.Values.Sum > 0)

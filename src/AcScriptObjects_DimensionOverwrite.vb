@@ -136,8 +136,8 @@ Imports System.Reflection
                 If Not cList Is Nothing AndAlso cList.Count > 0 Then
                     Dim sList As myCheckItemsGrouped = Me.getGroupedList(AcadDoc, TrAct, cList)
                     If Not sList Is Nothing AndAlso sList.GroupCount > 0 Then
-                        Dim dtReportLayer As DataTable = Me.createReportDataset(AcadDoc, TrAct, sList)
-                        If Not dtReportLayer Is Nothing AndAlso dtReportLayer.Rows.Count > 0 Then dsReport.Tables.Add(dtReportLayer)
+                        Dim dtReport As DataTable = Me.createReportDataset(AcadDoc, TrAct, sList)
+                        If Not dtReport Is Nothing AndAlso dtReport.Rows.Count > 0 Then dsReport.Tables.Add(dtReport)
                     End If
                 End If
 

@@ -363,15 +363,15 @@ Inherits CBoxBase
         Try
             'start transaction:
             TrAct1 = CurrentDB1.TransactionManager.StartTransaction
-            Dim dctStyles1 As Dictionary(Of String, LinetypeTableRecord) = compareLinetypes_getLinetypes(CurrentDB1, TrAct1)
+            Dim dctLinetypes1 As Dictionary(Of String, LinetypeTableRecord) = compareLinetypes_getLinetypes(CurrentDB1, TrAct1)
             'start transaction:
             TrAct2 = TemplateDB2.TransactionManager.StartTransaction
-            Dim dctStyles2 As Dictionary(Of String, LinetypeTableRecord) = compareLinetypes_getLinetypes(TemplateDB2, TrAct2)
+            Dim dctLinetypes2 As Dictionary(Of String, LinetypeTableRecord) = compareLinetypes_getLinetypes(TemplateDB2, TrAct2)
             'compare linetypes
-            For Each TabRec As LinetypeTableRecord In dctStyles1.Values
-                If dctStyles2.ContainsKey(TabRec.Name.ToUpper) Then
+            For Each TabRec As LinetypeTableRecord In dctLinetypes1.Values
+                If dctLinetypes2.ContainsKey(TabRec.Name.ToUpper) Then
                     Dim lstErrLinetypes As List(Of String) = _
-                        compareLinetypes_compareLinetype(TabRec, dctStyles2(TabRec.Name.ToUpper), DestTable)
+                        compareLinetypes_compareLinetype(TabRec, dctLinetypes2(TabRec.Name.ToUpper), DestTable)
                     If lstErrLinetypes IsNot Nothing AndAlso lstErrLinetypes.Count > 0 Then
                         lstReturn.AddRange(lstErrLinetypes)
                     End If
@@ -401,13 +401,13 @@ Inherits CBoxBase
     End Function
     Private Function compareLinetypes_getLinetypes(ByRef DB As Database, ByRef TrAct As Transaction) As Dictionary(Of String, LinetypeTableRecord)
         Dim dctReturn As New Dictionary(Of String, LinetypeTableRecord)
-        Dim TextstylesIgnoredToUpper As String = ";" + pLinetypesToIgnore.ToUpper.Replace(",", ",").Trim + ";"
+        Dim LinetypesIgnoredToUpper As String = ";" + pLinetypesToIgnore.ToUpper.Replace(",", ",").Trim + ";"
         Dim AcTb As LinetypeTable = TrAct.GetObject(DB.LinetypeTableId, OpenMode.ForRead)
         For Each TabRecId As ObjectId In AcTb
             If TabRecId.IsValid AndAlso Not TabRecId.IsErased Then
                 Dim AcTR As LinetypeTableRecord = TrAct.GetObject(TabRecId, OpenMode.ForRead)
                 If AcTR.IsAProxy Then Continue For
-                If TextstylesIgnoredToUpper.Contains(";" + AcTR.Name.ToUpper + ";") Then Continue For 'exclude this linetype
+                If LinetypesIgnoredToUpper.Contains(";" + AcTR.Name.ToUpper + ";") Then Continue For 'exclude this linetype
                 dctReturn.Add(AcTR.Name.ToUpper, AcTR)
             End If
         Next
@@ -474,17 +474,17 @@ Inherits CBoxBase
         Try
             'start transaction:
             TrAct1 = CurrentDB1.TransactionManager.StartTransaction
-            Dim dctBlocks1 As Dictionary(Of String, LayerTableRecord) = compareLayerDefs_getLayTabRecs(CurrentDB1, TrAct1)
+            Dim dctLayers1 As Dictionary(Of String, LayerTableRecord) = compareLayerDefs_getLayTabRecs(CurrentDB1, TrAct1)
             'start transaction:
             TrAct2 = TemplateDB2.TransactionManager.StartTransaction
-            Dim dctBlocks2 As Dictionary(Of String, LayerTableRecord) = compareLayerDefs_getLayTabRecs(TemplateDB2, TrAct2)
+            Dim dctLayers2 As Dictionary(Of String, LayerTableRecord) = compareLayerDefs_getLayTabRecs(TemplateDB2, TrAct2)
             'compare layers
-            For Each TabRec As LayerTableRecord In dctBlocks1.Values
-                If dctBlocks2.ContainsKey(TabRec.Name.ToUpper) Then
-                    Dim lstErrBlocks As List(Of String) = _
-                        compareLayerDefs_compareLayer(TabRec, TrAct1, dctBlocks2(TabRec.Name.ToUpper), TrAct2, DestTable)
-                    If lstErrBlocks IsNot Nothing AndAlso lstErrBlocks.Count > 0 Then
-                        lstReturn.AddRange(lstErrBlocks)
+            For Each TabRec As LayerTableRecord In dctLayers1.Values
+                If dctLayers2.ContainsKey(TabRec.Name.ToUpper) Then
+                    Dim lstErrLayers As List(Of String) = _
+                        compareLayerDefs_compareLayer(TabRec, TrAct1, dctLayers2(TabRec.Name.ToUpper), TrAct2, DestTable)
+                    If lstErrLayers IsNot Nothing AndAlso lstErrLayers.Count > 0 Then
+                        lstReturn.AddRange(lstErrLayers)
                     End If
                 Else
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then

@@ -143,7 +143,7 @@ Public Class AcScriptObjects_ErrorBlock
                     ' If no selection set comes back, the comparison gives Nothing and counts
                     ' as false. The table stays empty and bmDetailsFound stays False.
                     If selSet?.Count > 0 Then
-                        Dim selEntites As New List(Of Autodesk.AutoCAD.DatabaseServices.Entity)
+                        Dim selEntities As New List(Of Autodesk.AutoCAD.DatabaseServices.Entity)
                         For Each obId As Autodesk.AutoCAD.DatabaseServices.ObjectId In selSet.GetObjectIds
                             ' Invalid and erased ids are skipped. Only block references are
                             ' kept, so the cast in the loop below always succeeds.
@@ -151,7 +151,7 @@ Public Class AcScriptObjects_ErrorBlock
                                 Dim obj As Autodesk.AutoCAD.DatabaseServices.DBObject = acadTrans.GetObject(obId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                                 'check if blockreference
                                 If TypeOf obj Is Autodesk.AutoCAD.DatabaseServices.BlockReference Then
-                                    selEntites.Add(CType(obj, Autodesk.AutoCAD.DatabaseServices.Entity))
+                                    selEntities.Add(CType(obj, Autodesk.AutoCAD.DatabaseServices.Entity))
                                 End If
                             End If
                         Next
@@ -162,10 +162,10 @@ Public Class AcScriptObjects_ErrorBlock
                         Dim szSize As New System.Drawing.Size(400, 400)
                         Dim clBackground As System.Drawing.Color = System.Drawing.Color.White
                         If ReportScreenshot = True Then
-                            bmScreenshots = CheckBase.TakeScreenshots(AcadDoc, selEntites, szSize, clBackground, False)
+                            bmScreenshots = CheckBase.TakeScreenshots(AcadDoc, selEntities, szSize, clBackground, False)
                         End If
 
-                        For Each en As Autodesk.AutoCAD.DatabaseServices.Entity In selEntites
+                        For Each en As Autodesk.AutoCAD.DatabaseServices.Entity In selEntities
                             Dim myBlkRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = CType(en, Autodesk.AutoCAD.DatabaseServices.BlockReference)
                             dr = dt.NewRow
 
@@ -227,8 +227,8 @@ Public Class AcScriptObjects_ErrorBlock
                         ' Select with an empty filter returns every row ordered by
                         ' Classification, then by Description. The rows come from the copy
                         ' because the rows of dt were cleared just before.
-                        Dim drss() As DataRow = dtForCopy.Select("", "Classification ASC,Description ASC")
-                        For Each dRow As DataRow In drss
+                        Dim sortedRows() As DataRow = dtForCopy.Select("", "Classification ASC,Description ASC")
+                        For Each dRow As DataRow In sortedRows
                             ' Only the values are added back through ItemArray. The row
                             ' objects belong to dtForCopy and cannot be added to dt.
                             dt.Rows.Add(dRow.ItemArray)

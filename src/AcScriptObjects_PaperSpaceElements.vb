@@ -125,7 +125,7 @@ Public Class AcScriptObjects_PaperSpaceElements
                 If ocl IsNot Nothing AndAlso ocl.Count > 0 Then
 
 
-                    Dim LayName As String = "Layout"
+                    Dim LayoutColumn As String = "Layout"
 
                     'add a layoutname per row in list
                     For Each oli As myCheckItem In ocl
@@ -141,7 +141,7 @@ Public Class AcScriptObjects_PaperSpaceElements
                         Dim Bt As BlockTableRecord = trx.GetObject(En.OwnerId, OpenMode.ForRead)
                         Dim Ly As Layout = trx.GetObject(Bt.LayoutId, OpenMode.ForRead)
 
-                        newInfo.Add(LayName, Ly.LayoutName)
+                        newInfo.Add(LayoutColumn, Ly.LayoutName)
 
                         oli.addColumns(newInfo)
 
@@ -537,8 +537,8 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText
                             ' into Case Else and are never counted.
                             Select Case TxtObj.GetType.Name
                                 Case GetType(DBText).Name
-                                    Dim TxtObjAs As DBText = TxtObj
-                                    If TxtObjAs.TextString.ToUpper.Contains(SearchTxt) Then
+                                    Dim DbTxt As DBText = TxtObj
+                                    If DbTxt.TextString.ToUpper.Contains(SearchTxt) Then
                                         ElemTypeCount("Text") += 1
 
                                         'make a screenshot from the first object we found
@@ -554,11 +554,11 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText
                                     End If
 
                                 Case GetType(MText).Name
-                                    Dim TxtObjAs As MText = TxtObj
+                                    Dim MTxt As MText = TxtObj
                                     ' MText.Text is the plain text with formatting codes
                                     ' stripped, so the search runs on the visible text and not
                                     ' on the raw Contents string.
-                                    If TxtObjAs.Text.ToUpper.Contains(SearchTxt) Then
+                                    If MTxt.Text.ToUpper.Contains(SearchTxt) Then
                                         ElemTypeCount("MText") += 1
 
                                         'make a screenshot from the first object we found
@@ -582,20 +582,20 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText
 
                 Dim DSet As New DataSet
                 Dim TabData As New DataTable("")
-                Dim TabDataColRendermode As DataColumn = TabData.Columns.Add("Type", GetType(System.String))
+                Dim TabDataColType As DataColumn = TabData.Columns.Add("Type", GetType(System.String))
                 ' The Count column is typed String, so the integer counts are stored as text,
                 ' e.g. 3 becomes "3".
-                Dim TabDataColColor As DataColumn = TabData.Columns.Add("Count", GetType(System.String))
+                Dim TabDataColCount As DataColumn = TabData.Columns.Add("Count", GetType(System.String))
                 DSet.Tables.Add(TabData)
 
                 ' Bezeichnung der Spalten einsetzen
-                TabDataColColor.Caption = "Count"
-                TabDataColRendermode.Caption = "Type"
+                TabDataColCount.Caption = "Count"
+                TabDataColType.Caption = "Type"
                 ' Only the captions are localized. The column names 'Type' and 'Count' stay
                 ' fixed because the rows below address the columns by name.
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TabDataColColor.Caption = "Anzahl"
-                    TabDataColRendermode.Caption = "Typ"
+                    TabDataColCount.Caption = "Anzahl"
+                    TabDataColType.Caption = "Typ"
                 End If
 
                 Dim NewTabRow As DataRow

@@ -166,7 +166,7 @@ Public Class AcScriptObjects_LayernamesNotMatching
                     myDocLock = AcadDoc.LockDocument()
                     myTrAct = AcadDoc.Database.TransactionManager.StartTransaction
 
-                    Dim myCBoxEntsList As New List(Of String)
+                    Dim myNotMatchingLayers As New List(Of String)
 
                     '==> read drawing information:
                     '  collect all layers
@@ -201,7 +201,7 @@ Public Class AcScriptObjects_LayernamesNotMatching
                             Next
                             If myFilterMatches = False Then
                                 'add to list:
-                                myCBoxEntsList.Add(myLayerNameAct)
+                                myNotMatchingLayers.Add(myLayerNameAct)
                             End If
                         End If
                     Next
@@ -217,8 +217,8 @@ Public Class AcScriptObjects_LayernamesNotMatching
 
                     ' When no layer is offending, the table is still passed on, empty, with
                     ' the flag set to False.
-                    Dim myAddData As Boolean = (myCBoxEntsList.Count > 0)
-                    For Each myLayerName As String In myCBoxEntsList
+                    Dim myAddData As Boolean = (myNotMatchingLayers.Count > 0)
+                    For Each myLayerName As String In myNotMatchingLayers
                         Dim myAddDataRow As DataRow = myGridData.NewRow()
                         myAddDataRow.Item("Layername") = myLayerName
                         myHandleNameAct = Hex(myLayersTable(myLayerName).Handle.Value)

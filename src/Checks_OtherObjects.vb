@@ -189,7 +189,7 @@ Public Class AcScriptObjects_DynamicBlockExistence : Inherits CBoxBase
                                 'check for blocknames that are ALLOWED
                                 Dim strBlockName As String = BlkTableRecord.Name
                                 Dim strBlockNameToCheck As String = BlkTableRecord.Name.ToUpper
-                                Dim boolFilterLayerFilter As Boolean = False
+                                Dim boolMatchesBlockFilter As Boolean = False
                                 ' With an empty filter, no block is excluded and every dynamic
                                 ' block is listed.
                                 If Not String.IsNullOrEmpty(pBlockFilterAllowed) Then
@@ -200,22 +200,22 @@ Public Class AcScriptObjects_DynamicBlockExistence : Inherits CBoxBase
                                         ' name containing one of these would otherwise fail to
                                         ' match.
                                         If strBlockNameToCheck = strFilterName Then
-                                            boolFilterLayerFilter = True
+                                            boolMatchesBlockFilter = True
                                         Else
                                             ' Like is case-sensitive under the default Option
                                             ' Compare Binary, so both the block name and the
                                             ' filter are uppercased before comparing. 'DOOR*'
                                             ' then matches 'Door_01'.
-                                            If strBlockNameToCheck Like strFilterName Then boolFilterLayerFilter = True
+                                            If strBlockNameToCheck Like strFilterName Then boolMatchesBlockFilter = True
                                         End If
                                         ' The first matching entry decides; the remaining
                                         ' entries are not tested.
-                                        If boolFilterLayerFilter Then Exit For
+                                        If boolMatchesBlockFilter Then Exit For
                                     Next
                                 End If
                                 ' A block matching any filter entry is left out of the result.
                                 ' Only names that match no entry are counted and reported.
-                                If boolFilterLayerFilter = False Then
+                                If boolMatchesBlockFilter = False Then
                                     ' With directOnly False, references nested inside other
                                     ' blocks are counted too, not only those placed in model
                                     ' or paper space.
