@@ -197,8 +197,6 @@ Public Class AcScriptObjects_3DInsideBlockdefs
                 acLock = AcadDoc.LockDocument()
                 TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
 
-                Dim myCrossout As Boolean = False
-
                 Dim myDataSet As New DataSet
 
                 Dim myListOfEnts As List(Of myCheckItem)

@@ -145,8 +145,6 @@ Public Class AcScriptObjects_DWGSTRUCTURE_Block_wo_Attributes
                 acLock = AcadDoc.LockDocument()
                 TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
 
-                Dim myCrossout As Boolean = False
-
                 Dim myDataSet As New DataSet
                 ' Semicolons are turned into commas so both separators work, e.g. "A*;DOOR"
                 ' becomes "A*,DOOR". Blank input falls back to "*", which means all blocks.

@@ -123,7 +123,6 @@
                 oDocLock = AcadDoc.LockDocument
                 myTrans = AcadDoc.Database.TransactionManager.StartTransaction
 
-                Dim ReportCreatedOK As Boolean = False
                 Dim ReportDS As DataSet = New DataSet
                 ' Each stage runs only when the previous one returned something non-empty. If any
                 ' stage yields nothing, ReportDS stays without tables. AddElement is still called,

@@ -114,7 +114,6 @@
                 oDocLock = AcadDoc.LockDocument
                 myTrans = AcadDoc.Database.TransactionManager.StartTransaction
 
-                Dim ReportCreatedOK As Boolean = False
                 Dim ReportDS As DataSet = New DataSet
                 ' The list is grouped and turned into a table only when each earlier step returned
                 ' data. An empty drawing leaves ReportDS with no table, and AddElement still

@@ -117,7 +117,6 @@
                 oDocLock = AcadDoc.LockDocument
                 myTrans = AcadDoc.Database.TransactionManager.StartTransaction
 
-                Dim ReportCreatedOK As Boolean = False
                 Dim ReportDS As DataSet = New DataSet
                 ' Listing, grouping and the report table each depend on the previous step
                 ' returning data. When no object matches, ReportDS stays empty and AddElement

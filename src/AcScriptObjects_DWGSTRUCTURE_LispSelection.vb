@@ -160,7 +160,6 @@ Public Class AcScriptObjects_DWGSTRUCTURE_LispSelection : Inherits CBoxBase_Enti
 
                         'init
 
-                        Dim tmpFoundError As Boolean = False
                         Dim DsReport As New DataSet
                         TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
 

@@ -197,8 +197,6 @@ Public Class AcScriptObjects_DWGSTRUCTURE_ObjectList10
                 ' after removing separators and blanks. "*LINE*" with an empty layer gives no
                 ' row at all, not a zero row. Use "*" as the layer to count every layer.
                 If (String.IsNullOrEmpty(sObjectType.Replace(",", "").Trim) = False AndAlso String.IsNullOrEmpty(sLayerNm.Replace(",", "").Trim) = False) Then
-                    ' Never filled or read. The detailed branches use their own dictionaries.
-                    Dim rObjectCount As New SortedDictionary(Of String, Integer)
                     ' The ModelspaceOnly setting is passed through here, so it limits every
                     ' pair in the same way.
                     Dim sSS As SelectionSet = getSelectionSet_ByObjectType(AcadDoc.Editor, sObjectType, sLayerNm, pModelSpaceOnly, False, "")

@@ -227,7 +227,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                                             If String.IsNullOrEmpty(strHandle) = True Then
                                                 ' The handle is stored as a hex string, e.g. a
                                                 ' handle value of 679 becomes "2A7".
-                                                strHandle = Hex(dbCurrent.Handle.Value).ToString
+                                                strHandle = Hex(dbCurrent.Handle.Value)
 
                                                 strHyperLink = CheckBase.createHyperLink(Trans, dbCurrent.ObjectId)
                                             End If
@@ -248,7 +248,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                                             End If
 
                                             If String.IsNullOrEmpty(strHandle) = True Then
-                                                strHandle = Hex(dbCurrent.Handle.Value).ToString
+                                                strHandle = Hex(dbCurrent.Handle.Value)
 
                                                 strHyperLink = CheckBase.createHyperLink(Trans, dbCurrent.ObjectId)
                                             End If
@@ -256,7 +256,6 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                                     End If
                                 ElseIf strClassName = GetType(BlockReference).Name Then
                                     Dim dbB As BlockReference = dbCurrent
-                                    Dim bGo As Boolean = False
 
                                     If dbB.AttributeCollection IsNot Nothing AndAlso
                                        dbB.AttributeCollection.Count > 0 Then
@@ -292,7 +291,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
                                                             End If
 
                                                             If String.IsNullOrEmpty(strHandle) = True Then
-                                                                strHandle = Hex(dbCurrent.Handle.Value).ToString
+                                                                strHandle = Hex(dbCurrent.Handle.Value)
 
                                                                 strHyperLink = CheckBase.createHyperLink(Trans, dbCurrent.ObjectId)
                                                             End If

@@ -856,11 +856,9 @@ Inherits CBoxBase
                 If FinalCheck Then blnReturn = True 'identic
             Else
                 ' Any other entity type is matched only by Material and GeometricExtents.
-                Dim Ent As Entity = Ent1
-                Dim Et As Entity = Ent2
                 Dim FinalCheck As Boolean = True
-                If FinalCheck Then FinalCheck = Ent.Material = Et.Material
-                If FinalCheck Then FinalCheck = Ent.GeometricExtents = Et.GeometricExtents
+                If FinalCheck Then FinalCheck = Ent1.Material = Ent2.Material
+                If FinalCheck Then FinalCheck = Ent1.GeometricExtents = Ent2.GeometricExtents
                 If FinalCheck Then blnReturn = True 'identic
             End If
         End If

@@ -131,7 +131,6 @@ Imports System.Reflection
                 ' start transaction
                 TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
 
-                Dim blnUseEntry As Boolean = False
                 Dim dsReport As New DataSet
 
                 ' A report table is added only when entities, groups and table rows all exist;

@@ -112,7 +112,6 @@ Public Class AcScriptObjects_PaperSpaceElements
                 lockDoc = AcadDoc.LockDocument
                 trx = AcadDoc.Database.TransactionManager.StartTransaction
 
-                Dim newData As Boolean = False
 
 
                 Dim DSet As New DataSet
@@ -547,7 +546,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText
                                             If String.IsNullOrEmpty(ScreenshotDescription) Then
                                                 ' Hex gives the handle in upper-case hexadecimal,
                                                 ' e.g. handle value 255 gives "FF".
-                                                ScreenshotDescription = Hex(TxtObj.Handle.Value).ToString
+                                                ScreenshotDescription = Hex(TxtObj.Handle.Value)
                                                 ScreenshotHyperlink = createHyperLink(TrAct, TxtObj.ObjectId)
                                             End If
                                         End If
@@ -565,7 +564,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText
                                         If Screenshot Is Nothing AndAlso ReportScreenshot Then
                                             Screenshot = TakeScreenshot(AcadDoc, TxtObj, Nothing, False)
                                             If String.IsNullOrEmpty(ScreenshotDescription) Then
-                                                ScreenshotDescription = Hex(TxtObj.Handle.Value).ToString
+                                                ScreenshotDescription = Hex(TxtObj.Handle.Value)
                                                 ScreenshotHyperlink = createHyperLink(TrAct, TxtObj.ObjectId)
                                             End If
                                         End If

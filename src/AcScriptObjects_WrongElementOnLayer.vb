@@ -264,19 +264,16 @@ Public Class AcScriptObjects_WrongElementOnLayer
 
 
 			'Create the Selection Set for all DWG-elements
-			Dim blnAnyToCheck As Boolean = False
-			Dim mySItemsToCheck As New SortedDictionary(Of String, Integer)
-			Dim mySelectFilter2 As New SelectionFilter(mySelectFilter.AsArray)
+			Dim mySelectionFilter As New SelectionFilter(mySelectFilter.AsArray)
 			' SelectAll applies the filter to the whole drawing without prompting. When
 			' nothing matches, the status is not OK, no report section is added, myReturn
 			' stays True and the transaction ends in Finally without a commit.
-			Dim mySelection As PromptSelectionResult = AcadDoc.Editor.SelectAll(mySelectFilter2)
+			Dim mySelection As PromptSelectionResult = AcadDoc.Editor.SelectAll(mySelectionFilter)
 			If mySelection IsNot Nothing AndAlso
 				mySelection.Status = PromptStatus.OK AndAlso
 				Not mySelection.Value Is Nothing AndAlso
 				mySelection.Value.GetObjectIds.Length > 0 Then
 
-				Dim IsAnyResReady As Boolean = False
 
 
 				Dim myDataSet As New System.Data.DataSet

@@ -420,7 +420,6 @@ Public Class AcScriptObjects_NotByLayer
                 myDocLock = AcadDoc.LockDocument()
                 myTrAct = AcadDoc.Database.TransactionManager.StartTransaction
 
-                Dim myHasMatchingObjects As Boolean = False
                 Dim myDocReportResList As New DataSet
 
                 '======DEFINITIONS======

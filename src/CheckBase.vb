@@ -287,9 +287,9 @@ Public Class CheckBase
                     ' (scaled displays included), and scales the capture to ImgSize.
                     Dim Win = Autodesk.AutoCAD.Windows.WindowExtension.GetLocation(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow)
                     Dim WinSize = Autodesk.AutoCAD.Windows.WindowExtension.GetSize(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow)
-                    Dim bm = New System.Drawing.Bitmap(CType(WinSize.Width, Integer), CType(WinSize.Height, Integer), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+                    Dim bm = New System.Drawing.Bitmap(WinSize.Width, WinSize.Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
                     Using screen = System.Drawing.Graphics.FromImage(bm)
-                        screen.CopyFromScreen(CType(Win.X, Integer), CType(Win.Y, Integer), 0, 0, New System.Drawing.Size(CType(WinSize.Width, Integer), CType(WinSize.Height, Integer)), System.Drawing.CopyPixelOperation.SourceCopy)
+                        screen.CopyFromScreen(Win.X, Win.Y, 0, 0, WinSize, System.Drawing.CopyPixelOperation.SourceCopy)
                     End Using
                     retVal = New System.Drawing.Bitmap(bm, ImgSize)
                     bm.Dispose()

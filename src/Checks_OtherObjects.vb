@@ -581,8 +581,6 @@ Public Class AcScriptObjects_3DItems : Inherits CBoxBase_EntityList
             'IMPORTANT: as we have no initialisation of this assembly
             '           we need to set FUNCTIONREGAPPNAME and FUNCTIONREGAPPID in the routine
             '           IsActivated in the CBoxMain (Cbox_Main.vb)
-            'no need for having data
-            Dim boolFunctionModify As Boolean = False
             Dim ExportDataSet As New DataSet
 
             '++++++++++++++++++++++++++++++
