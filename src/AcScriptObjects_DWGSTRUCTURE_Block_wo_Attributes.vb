@@ -226,7 +226,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_Block_wo_Attributes
             ' MInsertBlock and Table do not match. Only plain inserts are checked.
             Select Case myObjectType
                 Case GetType(BlockReference).Name
-                    ' check blointernals only
+                    ' check block internals only
                     Dim myBlockRef As BlockReference = DBEnt
                     Dim myBlockTableRecord As BlockTableRecord = TrAct.GetObject(myBlockRef.BlockTableRecord, OpenMode.ForRead)
                     ' References to proxy, external-reference, overlay or layout records are

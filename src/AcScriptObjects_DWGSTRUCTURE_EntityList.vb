@@ -144,7 +144,7 @@
 
                 res = True
             Catch ex As Exception
-                ' This message does not include the item name, unlike the other extents check.
+                ' This message does not include the item name.
                 If LanguageCodeShort.ToUpper.StartsWith("DE") = True Then
                     TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Berichterstellung.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err, False, Nothing)
                 Else

@@ -534,7 +534,7 @@ Imports CBoxToolsCAD.CBoxAcTools
 #End Region
 
 
-#Region "Funktions-Klasse ReGion"
+#Region "Funktions-Klasse"
 
 
 #Region "local functions/sub's"
@@ -565,7 +565,7 @@ Imports CBoxToolsCAD.CBoxAcTools
 #End Region
 
 
-#End Region ' Funktions-Klasse ReGion
+#End Region ' Funktions-Klasse
 
 
 End Class

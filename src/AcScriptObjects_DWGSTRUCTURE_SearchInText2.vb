@@ -146,7 +146,7 @@ Public Class AcScriptObjects_DWGSTRUCTURE_SearchInText2
         ' If the module is not activated, only a message is logged and False is returned.
         If Me.IsActivated(CurrentAssembly) = True Then
             ' blnReturn is always True here. This check stops a Nothing or empty search text
-            ' before the ToUpper call at 153 would fail on Nothing.
+            ' before the ToUpper call below would fail on Nothing.
             If blnReturn = True AndAlso String.IsNullOrEmpty(pSearchText) = True Then
                 blnReturn = False
 

@@ -60,7 +60,7 @@ Inherits CBoxBase
     Private pReportResultType As CheckResult.ReportResultType = CheckResult.ReportResultType.NA
 #End Region
 
-#Region "Confg-Functions Public"
+#Region "Config-Functions Public"
     Public Overrides ReadOnly Property AcScriptItemName As String
         Get
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -866,7 +866,7 @@ Inherits CBoxBase
     End Function
 #End Region
 
-#Region "Publlic Properties - used as options for activating"
+#Region "Public Properties - used as options for activating"
     <Browsable(True)> _
   <DisplayName("Blockdefinitions")> _
   <Description("Compare block defintions / Vergleiche Blockdefinitionen")> _

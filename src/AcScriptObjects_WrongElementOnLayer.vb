@@ -27,7 +27,7 @@ Imports TORTERIO.CBox.CBoxToolsCAD.CBoxConstants
 Public Class AcScriptObjects_WrongElementOnLayer
 	Inherits CBoxBase_EntityList
 
-#Region "define public properties necessary for the application.CBoxToolsCAD."
+#Region "define public properties necessary for the application."
 
 #Region "public properties"
 

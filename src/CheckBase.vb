@@ -134,9 +134,8 @@ Public Class CheckBase
             Dim ent As Entity = ta.GetObject(entId, OpenMode.ForRead)
 
             ' AndAlso binds tighter than OrElse, so this skips null entities, non-T entities when
-            ' invertType is False, and T entities when invertType is True. "Not Not" cancels out
-            ' to a plain TypeOf test.
-            If ent Is Nothing OrElse Not TypeOf ent Is T AndAlso Not invertType OrElse Not Not TypeOf ent Is T AndAlso invertType Then Continue For
+            ' invertType is False, and T entities when invertType is True.
+            If ent Is Nothing OrElse Not TypeOf ent Is T AndAlso Not invertType OrElse TypeOf ent Is T AndAlso invertType Then Continue For
 
             ' layerName is a Like pattern (*, ?, #, [...]). Both sides are lowercased so the match
             ' ignores case. A null layerName keeps every layer.
